@@ -1,0 +1,6 @@
+Imports System.DirectoryServices
+
+Public Class adGroupResult
+  Public [Error] As String
+  Public ds As DirectorySearcher
+End Class
