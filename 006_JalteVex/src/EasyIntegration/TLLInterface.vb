@@ -323,7 +323,7 @@ Public Class TLLInterface
                     Convert.FromBase64String(strLicense.Replace(" ", "+"))
                     Return "The license data are invalid."
                 Catch ex2 As Exception
-                    Return VerificationResult
+                    Return strError
                 End Try
             End If
         Catch ex As Exception
