@@ -92,7 +92,7 @@ namespace LuaEngine
             {
                 if (scripts.Values.Where(s => s.Enabled && s.FunctionName.Equals("onstart", StringComparison.OrdinalIgnoreCase)).Any())
                 {
-                    using (LuaFunction onstart = state.GetFunction("onstart"))
+                    using (LuaFunction onstart = state.GetFunction(scripts.Values.First(s => s.Enabled && s.FunctionName.Equals("onstart", StringComparison.OrdinalIgnoreCase)).FunctionName))
                     {
                         if (onstart != null)
                         {
@@ -119,7 +119,7 @@ namespace LuaEngine
         {
             if (scripts.Values.Where(s => s.Enabled && s.FunctionName.Equals("onstop", StringComparison.OrdinalIgnoreCase)).Any())
             {
-                using (LuaFunction onstop = state.GetFunction("onstop"))
+                using (LuaFunction onstop = state.GetFunction(scripts.Values.First(s => s.Enabled && s.FunctionName.Equals("onstop", StringComparison.OrdinalIgnoreCase)).FunctionName))
                 {
                     if (onstop != null)
                     {
@@ -151,7 +151,7 @@ namespace LuaEngine
             foreach (var timer in activeTimers.Values)
                 timer?.Dispose();
 
-            state?.Dispose();
+            lock (state) state?.Dispose();
         }
 
         public List<PersistantVariable> GetAllCurrentVariables()
@@ -344,7 +344,7 @@ namespace LuaEngine
             {
                 if (scripts.Values.Where(s => s.Enabled && s.FunctionName.Equals(script, StringComparison.OrdinalIgnoreCase)).Any())
                 {
-                    using (LuaFunction eventTimerCall = state.GetFunction(script))
+                    using (LuaFunction eventTimerCall = state.GetFunction(scripts.Values.First(s => s.Enabled && s.FunctionName.Equals(script, StringComparison.OrdinalIgnoreCase)).FunctionName))
                     {
                         if (eventTimerCall != null)
                         {
@@ -1121,8 +1121,8 @@ namespace LuaEngine
                     persistantVariablesCollection.Update(persistantVariable);
                 } else
                 {
-                    // The database stays open here while LoadOrCreatePersistantVariable opens the
-                    // same file again.
+                    // Closed first: LoadOrCreatePersistantVariable opens the same file again.
+                    liteDB.Dispose();
                     LoadOrCreatePersistantVariable(name, newValue);
                 }
             }
