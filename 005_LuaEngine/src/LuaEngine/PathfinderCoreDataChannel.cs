@@ -64,8 +64,8 @@ namespace LuaEngine
         public string _allServicesLoaded = "AllServicesLoaded";
         /// <summary>
         /// Selects which Devices#0 flag must report ready before login counts as successful.
-        /// Setting it to "none" (any case) stops the polling timer and marks login successful at
-        /// once.
+        /// Setting it to "none" (any case) stops the polling timer and, if login is waiting for the
+        /// flag, completes it at once.
         /// </summary>
         public string AllServicesLoaded
         {
@@ -90,7 +90,11 @@ namespace LuaEngine
                             ServicesLoadedTimer = null;
                         }
 
-                        LoginStatus = PathfinderLoginStatus.successful;
+                        if (LoginStatus == PathfinderLoginStatus.awaitingservicesloadedflag)
+                        {
+                            LoginStatus = PathfinderLoginStatus.successful;
+                            handleQueuedMessages();
+                        }
                     }
                 }
             }
@@ -521,7 +525,7 @@ namespace LuaEngine
             var sg = line.Contains("AllServicesLoaded=True") && AllServicesLoaded == "AllServicesLoaded";
             var ss = line.Contains("LoadComplete=True") && AllServicesLoaded == "LoadComplete";
             var fs = line.Contains("SystemStartupState=Complete") && AllServicesLoaded == "SystemStartupState";
-            if (sg || ss || fs)
+            if ((sg || ss || fs) && LoginStatus == PathfinderLoginStatus.awaitingservicesloadedflag)
             {
                 if (ServicesLoadedTimer != null)
                 {
@@ -543,9 +547,6 @@ namespace LuaEngine
             }
             else
             {
-                // Dots inside IPs, times and bracketed lists become '*', so later splitting on '.'
-                // does not cut through those values.
-                line = ParseOutProperties(line);
                 // Expected form: "indi <path> <props>". Lines with fewer than three parts are
                 // ignored.
                 var msgs = line.Split(new[] { ' ' }, 3);
@@ -652,8 +653,8 @@ namespace LuaEngine
                         // Handle encapsulated value
                         int valueStart = i + 12;
                         i += 12;
-                        while (i + 10 < input.Length && input.Substring(i, 10) != "%EndEncap%") i++;
-                        if (i + 10 < input.Length && input.Substring(i, 10) == "%EndEncap%")
+                        while (i + 10 <= input.Length && input.Substring(i, 10) != "%EndEncap%") i++;
+                        if (i + 10 <= input.Length && input.Substring(i, 10) == "%EndEncap%")
                         {
                             value = input.Substring(valueStart, i - valueStart);
                             i += 10;

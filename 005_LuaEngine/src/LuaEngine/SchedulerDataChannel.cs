@@ -29,8 +29,8 @@ namespace LuaEngine
         public int Port { get; set; }
 
         /// <summary>
-        /// The value is stored only while a scheduler exists, and any set, even true, shuts the
-        /// scheduler down first.
+        /// The value is stored only while a scheduler exists; setting false shuts the scheduler
+        /// down.
         /// </summary>
         public bool isEnabled
         {
@@ -43,7 +43,8 @@ namespace LuaEngine
             {
                 if (this.scheduler != null)
                 {
-                    this.scheduler.Shutdown();
+                    if (!value)
+                        this.scheduler.Shutdown();
                     this._isEnabled = value;
                 }
             }
@@ -104,8 +105,8 @@ namespace LuaEngine
         /// </summary>
         public void Connect()
         {
-            // Start runs only when enabled. Setting isEnabled shuts the scheduler down, so a later
-            // Start on that same instance is refused by Quartz.
+            // Start runs only when enabled. Disabling shuts the scheduler down, so a later Start on
+            // that same instance is refused by Quartz.
             if (this.isEnabled == true)
             {
                 if (this.scheduler != null)
@@ -135,9 +136,9 @@ namespace LuaEngine
 
         public Task JobToBeExecuted(IJobExecutionContext context, CancellationToken cancellationToken = default)
         {
-            // The listeners match any group, so Quartz calls this on each run. The exception
-            // thrown here goes to Quartz, which handles listener failures.
-            throw new NotImplementedException();
+            // The listeners match any group, so Quartz calls this on each run; a throw here would
+            // stop the job, and its trigger with it.
+            return Task.FromResult(true);
         }
 
         public Task TriggerFired(ITrigger trigger, IJobExecutionContext context, CancellationToken cancellationToken = default)
@@ -148,7 +149,7 @@ namespace LuaEngine
 
         public Task<bool> VetoJobExecution(ITrigger trigger, IJobExecutionContext context, CancellationToken cancellationToken = default)
         {
-            throw new NotImplementedException();
+            return Task.FromResult(false);
         }
 
 
@@ -159,7 +160,7 @@ namespace LuaEngine
 
         public Task TriggerComplete(ITrigger trigger, IJobExecutionContext context, SchedulerInstruction triggerInstructionCode, CancellationToken cancellationToken = default)
         {
-            throw new NotImplementedException();
+            return Task.FromResult(true);
         }
     }
 }
