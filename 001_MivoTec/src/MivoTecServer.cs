@@ -120,11 +120,11 @@ namespace MivoTec
                     // Dispose client
                     if (tcpClient != null)
                     {
-                        try { tcpClient.Disconnect(); } catch { }
                         tcpClient.DataReceived -= TcpClientRecieve;
                         tcpClient.ConnectionEnded -= TcpClient_ConnectionEnded;
                         tcpClient.ConnectionStatusChanged -= TcpClient_ConnectionStatusChanged;
                         tcpClient.ConnectionException -= TcpClient_ConnectionException;
+                        try { tcpClient.Disconnect(); } catch { }
                         tcpClient.Dispose();
                         tcpClient = null;
                     }
@@ -176,6 +176,7 @@ namespace MivoTec
                 tcpServer = null;
             }
 
+            _address = TryGetUsableIPv4(adapterid) ?? _address; // the client's INIT_CONNECT tells the peer this address
             // Build & start client
             tcpClient = new TcpRxClientDataChannel
             {
@@ -209,7 +210,7 @@ namespace MivoTec
             initialTimeout = new Timer(_timeout * 1000);
             initialTimeout.Elapsed += (object sender, ElapsedEventArgs e) =>
             {
-                _status = _preferredState;
+                Status = _preferredState;
                 initialTimeout?.Stop();
                 initialTimeout?.Dispose();
                 initialTimeout = null;
@@ -360,7 +361,7 @@ namespace MivoTec
             //when connected send a heartbeat to other server
             switch (e.Status)
             {
-                case ConnectionStatus.CONNECTED:
+                case ConnectionStatus.Connected:
                     var _sender = sender as TcpRxClientDataChannel;
                     byte[] data = Encoding.UTF8.GetBytes(
                         "<INIT_CONNECT#MODE=" + PreferredState +
@@ -371,21 +372,21 @@ namespace MivoTec
                         ">\n");
                     _sender.Send(data, 0, data.Length);
                    
-                    AltServerConnectionStatus = ConnectionStatus.CONNECTED;
-                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.CONNECTED));
+                    AltServerConnectionStatus = ConnectionStatus.Connected;
+                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.Connected));
                     break;
 
-                case ConnectionStatus.DISCONNECTED:
-                    AltServerConnectionStatus = ConnectionStatus.DISCONNECTED;
-                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.DISCONNECTED));
+                case ConnectionStatus.Disposed:
+                    AltServerConnectionStatus = ConnectionStatus.Disposed;
+                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.Disposed));
                     break;
-                case ConnectionStatus.CONNECTING:
-                    AltServerConnectionStatus = ConnectionStatus.CONNECTING;
-                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.CONNECTING));
+                case ConnectionStatus.Connecting:
+                    AltServerConnectionStatus = ConnectionStatus.Connecting;
+                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.Connecting));
                     break;
 
 
-                case ConnectionStatus.CLOSED:
+                case ConnectionStatus.Disconnected:
                     if (Status == ServerStatus.standby && ControlMode == ControlMode.auto)
                     {
                         this.Status = ServerStatus.main;
@@ -403,8 +404,8 @@ namespace MivoTec
                         }
 
                     }
-                    AltServerConnectionStatus = ConnectionStatus.CLOSED;
-                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.CLOSED));
+                    AltServerConnectionStatus = ConnectionStatus.Disconnected;
+                    ConnectedChanged?.Invoke(this, new ConnectionStatusChangedEventArgs(ConnectionStatus.Disconnected));
                     break;
             }
 
@@ -436,8 +437,22 @@ namespace MivoTec
             Logger.Info(sb.ToString());
         }
 
+        // One read may carry several messages: each line is then handled on its own.
+        private static bool SplitMessages(object sender, DataReceivedEventArgs e, Action<object, DataReceivedEventArgs> handle)
+        {
+            var lines = Encoding.UTF8.GetString(e.Data, 0, e.Length).Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
+            if (lines.Length < 2) return false;
+            foreach (var line in lines)
+            {
+                var data = Encoding.UTF8.GetBytes(line + "\n");
+                handle(sender, new DataReceivedEventArgs { Data = data, Length = data.Length, IP = e.IP, Port = e.Port });
+            }
+            return true;
+        }
+
         private void TcpClientRecieve(object sender, DataReceivedEventArgs e)
         {   
+            if (SplitMessages(sender, e, TcpClientRecieve)) return;
            
             string msg = System.Text.Encoding.UTF8.GetString(e.Data, 0, e.Length);
             // <HEARTBEAT_TX#MODE_UPDATE=alt#DNS=alt#BINDPORT=10000>
@@ -576,7 +591,7 @@ namespace MivoTec
          (int)IPAddress.Parse(addr).Address);
 
 
-        public bool AmIWinningAddress(IPAddress me, IPAddress remote)
+        public bool AmIWinningAddress(IPAddress remote, IPAddress me)
         {
             return me.Address > remote.Address;                   // higher last-octet wins
         }
@@ -621,6 +636,7 @@ namespace MivoTec
         {
             var serverSender = sender as TcpRxServerDataChannel;
             var readmessage = e as DataReceivedEventArgs;
+            if (SplitMessages(sender, readmessage, TcpServerRecieve)) return;
             //Find correct client to respond to
             TcpRxClientDataChannel client = serverSender.clients.ToList().Find(x => x.Port == readmessage.Port);
 
@@ -792,8 +808,8 @@ namespace MivoTec
             try { _adapterCts?.Cancel(); } catch { }
             _adapterCts = null;
 
-            tcpClient?.Dispose();
             try { tcpServer?.Disconnect(); } catch { }
+            tcpClient?.Dispose();
         }
 
     }
