@@ -31,7 +31,7 @@ Public Class ControlProtocol
 
     Public Property Port As Integer Implements IDataChannelReceive.Port
         Set(ByVal value As Integer)
-            If LuaEngine.Helpers.PortIsValid(value) Then
+            If Not LuaEngine.Helpers.PortIsValid(value) Then
                 Throw New ArgumentException("Port specified outside of valide range")
             End If
             _port = value
@@ -47,7 +47,7 @@ Public Class ControlProtocol
 
     Public Property BindAddress As IPAddress
         Set(ByVal value As IPAddress)
-            If LuaEngine.Helpers.AddressIsValid(value) Then
+            If Not LuaEngine.Helpers.AddressIsValid(value) Then
                 Throw New ArgumentException("IPAddress is not valid")
             End If
             _bindaddress = value
@@ -108,8 +108,8 @@ Public Class ControlProtocol
             AddHandler channel.DataReceived, AddressOf RxClient_DataReceived
             AddHandler channel.ConnectionException, AddressOf RxClient_ConnectionException
             AddHandler channel.ConnectionEnded, AddressOf RxClient_ConnectionEnded
-            channel.Connect()
             clients.Add(channel)
+            channel.Connect()
             RaiseEvent NewClientConnected(Me, channel)
 
             If LoggingEnabled Then Engine.Logger?.Info($"{ToString()} Accepted connection from {channel.RemoteEndpoint.ToString}")
@@ -323,10 +323,10 @@ Public Class ControlProtocol
                         Dim sstate As Integer = CInt(Helpers.GetSetState(messageArray(i), "SERVERSTATUS"))
 
                         If sstate = -1 Then
-                            If dmorph.redundantServer.Status = MivoTec.ServerStatus.Repair Then
-                                dmorph.redundantServer.Status = MivoTec.ServerStatus.Normal
+                            If dmorph.redundantServer.Status = MivoTec.ServerStatus.standby Then
+                                dmorph.redundantServer.Status = MivoTec.ServerStatus.main
                             Else
-                                dmorph.redundantServer.Status = MivoTec.ServerStatus.Repair
+                                dmorph.redundantServer.Status = MivoTec.ServerStatus.standby
                             End If
 
                         Else
@@ -535,7 +535,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
 
                         Dim pfclient = clientIds.Find(Function(z) z.Id = sync.PathfinderCoreClients(y))
                         If pfclient IsNot Nothing Then
-                            If pfclient.IsConnected And TryCast(pfclient, PathfinderCoreDataChannel).Enabled = True And TryCast(pfclient, PathfinderCoreDataChannel).LoginStatus = PathfinderLoginStatus.RUNNING Then
+                            If pfclient.IsConnected And TryCast(pfclient, PathfinderCoreDataChannel).Enabled = True And TryCast(pfclient, PathfinderCoreDataChannel).LoginStatus = PathfinderLoginStatus.successful Then
                                 If onlineInSyncMembers = "NONE" Then
                                     onlineInSyncMembers = pfclient.Id
                                 Else

@@ -16,6 +16,7 @@ Partial Public Class Http
     Public EmailServerSettings As EmailSettings
     Public EPLicence As Licence
     Public webuiMode As webMode
+    Public LoggingEnabled As Boolean
 
     Public Function processintialGet(data As String, sw As IO.Stream, header As DordaTroHttpListnerResponse, path As String) As String
         Dim ret As String
@@ -252,11 +253,13 @@ Partial Public Class Http
         If Not user.cookie("JSESSIONID") Is Nothing Then
             Dim col = db.GetCollection(Of RPCookie)("cookies")
             col.EnsureIndex(Function(x) x.SessionID)
-            Dim dbc = col.Find(Function(x) x.SessionID.Equals(user.cookie("JSESSIONID").Value), 0, Integer.MaxValue) 'use the index, sessionID has to be property on csproject definition for it to work
+            Dim sessionId As String = user.cookie("JSESSIONID").Value
+            Dim dbc = col.Find(Function(x) x.SessionID.Equals(sessionId), 0, Integer.MaxValue) 'use the index, sessionID has to be property on csproject definition for it to work
             If dbc IsNot Nothing And dbc.Count > 0 Then 'we have a valid cookie
                 Dim col2 = db.GetCollection(Of csuser)("users")
                 col2.EnsureIndex(Function(x) x.Username)
-                Dim dbuser2 = col2.Find(Function(x) x.Username.Equals(CType(dbc.ElementAtOrDefault(0), RPCookie).Username), 0, Integer.MaxValue) 'use the index, users has to be property on csproject definition for it to work
+                Dim username As String = CType(dbc.ElementAtOrDefault(0), RPCookie).Username
+                Dim dbuser2 = col2.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue) 'use the index, users has to be property on csproject definition for it to work
                 If dbuser2 IsNot Nothing And dbuser2.Count > 0 Then
                     dbuser = dbuser2(0)
                     Return dbuser

@@ -29,6 +29,8 @@ Partial Public Class Http
     Public debug As String
 
     Public Sub SendDataReceiverSummary()
+        ' Channels are enabled, and report their state, before the web server starts.
+        If httpsv Is Nothing Then Return
         Dim receivers = RaldaLia.luaEngine.GetReceivers()
 
 
@@ -282,26 +284,26 @@ Partial Public Class Http
 
         Dim controlvalues As New JArray
         ' The sender object itself is serialized, not the event args.
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
         BroadcastMessage(controlvalues.ToString)
 
     End Sub
 
     Private Sub syncDataReceiverStatusChanged5(sender1 As Object, args As SyncStatusChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
         BroadcastMessage(controlvalues.ToString)
     End Sub
 
     Private Sub syncDataReceiverStatusChanged6(sender1 As Object, args As SyncStatusChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
         BroadcastMessage(controlvalues.ToString)
     End Sub
 
     Private Sub OnFileWatcherStatusChanged(ByVal sendObject As Object, ByVal args As FileWatcherChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("filewatcher", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sendObject))))
+        controlvalues.Add(New JObject(New JProperty("filewatcher", GetJSONObjectParseErrors(sendObject))))
         BroadcastMessage(controlvalues.ToString)
         BroadcastMessage(controlvalues.ToString)
     End Sub
@@ -317,7 +319,7 @@ Partial Public Class Http
         ' reflect its removal.
         If Not TryCast(sender_, TcpRxClientDataChannel).IsDisposed Then
             Dim controlvalues As New JArray
-            controlvalues.Add(New JObject(New JProperty("tcpclientdatareceiver", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sender_))))
+            controlvalues.Add(New JObject(New JProperty("tcpclientdatareceiver", GetJSONObjectParseErrors(sender_))))
             BroadcastMessage(controlvalues.ToString)
         End If
         SendDataReceiverSummary()
@@ -332,7 +334,7 @@ Partial Public Class Http
     End Sub
     Private Sub RaldaLia_DataReceived_pathfindertcpclient(sender_ As Object, x As EnabledStatusChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("pathfindercoredatareceiver", RaldaLiaService.Helpers.GetJSONObjectParseErrors(sender_))))
+        controlvalues.Add(New JObject(New JProperty("pathfindercoredatareceiver", GetJSONObjectParseErrors(sender_))))
         BroadcastMessage(controlvalues.ToString)
         ' The same status line is logged and sent to control-protocol clients. ENABLED is TRUE or
         ' FALSE, ending in vbNewLine.
@@ -350,7 +352,7 @@ Partial Public Class Http
     Private Sub tcpserverStatusChanged(tcpclientObject As Object, tcpclientObjectArgs As ConnectedClientChangedEventArgs)
 
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("tcpServer", RaldaLiaService.Helpers.GetJSONObjectParseErrors(tcpclientObject))))
+        controlvalues.Add(New JObject(New JProperty("tcpServer", GetJSONObjectParseErrors(tcpclientObject))))
         BroadcastMessage(controlvalues.ToString)
         ' Sent after the per-server update because the connected-client count has just changed.
         SendDataReceiverSummary()

@@ -187,7 +187,7 @@ Partial Public Class Http
             Dim cookie As RPCookie = Helpers.getTokenBySessionID(db, headerCookies("JSESSIONID"))
             If Not cookie Is Nothing Then
                 header.sessionid = cookie.SessionID
-                Dim user As csuser = Helpers.getUserFromSessionID(db, header)
+                Dim user As csuser = getUserFromSessionID(db, header)
                 If user Is Nothing Then
                     ' With no user tied to the session, the user is looked up by the cookie's
                     ' adGroup value instead.
@@ -282,6 +282,8 @@ Partial Public Class Http
 
     Public Sub [Stop]()
         httpsv.[Stop]()
+        cpuBroadcastTimer?.Dispose()
+        RemoveHandler raldaliasocket.ClientConnected, AddressOf OnWebClientConnected
     End Sub
 
     Public Sub Writeline(ByVal sw As IO.Stream, ByVal str As String)
@@ -291,10 +293,9 @@ Partial Public Class Http
 
     Public Sub WriteIcy(ByVal guid As String, ByVal web As HttpListenerResponse)
         Dim sw As IO.Stream
-        ' Writes the status line and headers straight to the underlying stream, bypassing the
-        ' response's own header handling. This must run before anything else is written to the
-        ' response.
-        sw = TryCast(web.OutputStream, ResponseStream).GetBaseStream
+        ' Writes the status line and headers as text into the response body stream. This must run
+        ' before anything else is written to the response.
+        sw = web.OutputStream
         Writeline(sw, "HTTP/1.1 200 OK")
         Writeline(sw, "Access-Control-Allow-Origin: *")
         Writeline(sw, "Content-Type: audio/mpeg")
@@ -424,7 +425,7 @@ Partial Public Class Http
 
     Public Function getUserFromCookie(ByVal user As String) As csuser
         Dim id As String = user
-        Dim col As LiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
+        Dim col As ILiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
         col.EnsureIndex(Function(x) x.Username)
         ' Returns the first user whose Username matches exactly. The limit of Int32.MaxValue
         ' places no cap on the search.
@@ -434,7 +435,7 @@ Partial Public Class Http
     End Function
 
     Public Function expireSessionfromUsername(ByVal id As String)
-        Dim col As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
         ' Deletes only the first matching cookie record. Further sessions for the same username
@@ -446,7 +447,7 @@ Partial Public Class Http
     Public Function expireSessionfromUser(ByVal user As String)
         Dim id As String = user
         logger.Info("Expiring Sessions due to user upate - " & id)
-        Dim col As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
         ' Deletes only the first matching cookie record for this user and returns True. It returns

@@ -86,7 +86,7 @@ Partial Public Class RaldaLia
         ' element as "0" when it is missing.
         If Not xml.SelectSingleNode("/configuration/globalSettings/webMode") Is Nothing Then
             If http IsNot Nothing Then
-                xml.SelectSingleNode("/configuration/globalSettings/webMode").InnerText = http.webMode
+                xml.SelectSingleNode("/configuration/globalSettings/webMode").InnerText = http.webuiMode
             End If
         Else
             xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webMode", "0", xml))
@@ -211,15 +211,15 @@ Partial Public Class RaldaLia
         End If
         ' Groups are written in list order, and each address is written in its own element in list
         ' order.
-        For i As Integer = 0 To mailGroups.Count - 1
+        For i As Integer = 0 To mailsettings.emailGroups.Count - 1
             Dim groupnode As XmlNode = xml.CreateNode(XmlNodeType.Element, "mailGroup", "")
-            groupnode.AppendChild(CreateSetting("name", mailGroups.Item(i).groupname, xml))
-            groupnode.AppendChild(CreateSetting("guid", mailGroups.Item(i)._guid, xml))
+            groupnode.AppendChild(CreateSetting("name", mailsettings.emailGroups.Item(i).groupname, xml))
+            groupnode.AppendChild(CreateSetting("guid", mailsettings.emailGroups.Item(i)._guid, xml))
             ' The element name is part of the file format. Change it only together with whatever
             ' reads this file.
             Dim addresslistnode As XmlNode = xml.CreateNode(XmlNodeType.Element, "addresss", "")
-            For i2 As Integer = 0 To mailGroups.Item(i).address.Count - 1
-                addresslistnode.AppendChild(CreateSetting("address", mailGroups.Item(i).address.Item(i2), xml))
+            For i2 As Integer = 0 To mailsettings.emailGroups.Item(i).address.Count - 1
+                addresslistnode.AppendChild(CreateSetting("address", mailsettings.emailGroups.Item(i).address.Item(i2), xml))
             Next
             groupnode.AppendChild(addresslistnode)
             mailGroupNodeList.AppendChild(groupnode)

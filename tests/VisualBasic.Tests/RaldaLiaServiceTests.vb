@@ -1,0 +1,314 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports System.Xml
+Imports LuaEngine
+Imports Newtonsoft.Json
+Imports RaldaLiaService
+Imports RulesEngine.Models
+Imports Xunit
+
+''' <summary>
+''' RaldaLiaService (004), jobs J30, J34, J35, J36, J38, through the service's own classes. SaveSettings
+''' writes Settings.xml beside the service assembly, so the tests that touch it share one collection.
+''' </summary>
+<Collection("RaldaLiaService")>
+Public Class RaldaLiaServiceTests
+    Implements IDisposable
+
+    Private ReadOnly disposables As New List(Of IDisposable)
+    Private Const PropPath As String = "Routers#1.Destinations#1"
+
+    Public Sub New()
+        If Engine.Logger Is Nothing Then Engine.Logger = log4net.LogManager.GetLogger("tests")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        disposables.ForEach(Sub(d) d.Dispose())
+    End Sub
+
+    Private Function NewService() As RaldaLia
+        Dim svc As New RaldaLia With {.luaEngine = New Engine(), .redundantServer = New MivoTec.MivoTecServer()}
+        disposables.Add(svc.luaEngine)
+        Return svc
+    End Function
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Return SpinWait.SpinUntil(condition, 10000)
+    End Function
+
+#Region "J30 control protocol"
+
+    ''' <summary>Starts the control protocol on a free loopback port and returns a client's ask.</summary>
+    Private Function StartControl(svc As RaldaLia) As Func(Of String, String)
+        svc.ControlProtocol = New ControlProtocol(svc) With {.BindAddress = IPAddress.Loopback, .Port = FreePort()}
+        svc.ControlProtocol.Connect()
+        Dim client As New TcpClient("127.0.0.1", svc.ControlProtocol.Port) With {.ReceiveTimeout = 5000}
+        disposables.Add(client)
+        disposables.Add(New DisposeAction(AddressOf svc.ControlProtocol.Disconnect))
+        Dim reader As New StreamReader(client.GetStream())
+        ' Sends a command (unless Nothing) and returns the next line; "" sends nothing back.
+        Return Function(cmd As String)
+                   If cmd IsNot Nothing Then
+                       Dim b = Text.Encoding.ASCII.GetBytes(cmd & vbCrLf)
+                       client.GetStream().Write(b, 0, b.Length)
+                   End If
+                   Return reader.ReadLine()
+               End Function
+    End Function
+
+    Private Function ControlService() As RaldaLia
+        Dim svc = NewService()
+        svc.luaEngine.AddReceiver(New PathfinderCoreDataChannel With {.Id = 5, .PriorityLevel = 1})
+        svc.luaEngine.AddReceiver(New PathfinderCoreDataChannel With {.Id = 6, .PriorityLevel = 2})
+        svc.PFCoreSyncGroups.Add(New PathfinderSyncGroup With {.Name = "G1", .PathfinderCoreClients = New List(Of Short) From {5, 6}})
+        Return svc
+    End Function
+
+    <Fact>
+    Public Sub J30_ControlProtocolOverTcp()
+        Dim svc = ControlService()
+        Dim ask = StartControl(svc)
+        Assert.Equal("USER LOGGED IN", ask("LOGIN"))
+        Dim status = ask("GET SERVERSTATUS,VERSION,SERVERCONTROLMODE,ALTSERVERCONNECTIONSTATUS")
+        Assert.Matches("^STATUS SERVERSTATUS=3,VERSION=[0-9.]+,SERVERCONTROLMODE=MANUAL,ALTSERVERCONNECTIONSTATUS=DISCONNECTED$", status)
+        ' A SET answers nothing; the GET after it shows its effect.
+        Assert.Equal("STATUS SERVERSTATUS=1", ask("SET SERVERSTATUS=1" & vbCrLf & "GET SERVERSTATUS"))
+        Assert.Equal("STATUS SERVERSTATUS=0", ask("SET SERVERSTATUS" & vbCrLf & "GET SERVERSTATUS"))
+        Assert.Equal("STATUS SERVERCONTROLMODE=AUTO", ask("SET SERVERCONTROLMODE=AUTO" & vbCrLf & "GET SERVERCONTROLMODE"))
+        Assert.Equal("STATUS PATHFINDERCORECLIENT.5 ENABLED=FALSE,LOGGING=TRUE,LOGINSTATUS=NONE",
+                     ask("SET PATHFINDERCORECLIENT.5 LOGGING=TRUE" & vbCrLf & "GET PATHFINDERCORECLIENT.5 ENABLED,LOGGING,LOGINSTATUS"))
+        Assert.Equal("STATUS SYNCGROUP.G1 SUBSCRIBED", ask("SUB SYNCGROUP.G1"))
+        ' The subscriber hears the group's own status change.
+        Assert.Equal("STATUS SYNCGROUP.G1 ENABLED=TRUE", ask("SET SYNCGROUP.G1 ENABLED=TRUE"))
+        Assert.Equal("STATUS SYNCGROUP.G1 ENABLED=TRUE,SYNCON=FALSE,INSYNCMEMBERS=NONE", ask("GET SYNCGROUP.G1 ENABLED,SYNCON,INSYNCMEMBERS"))
+        Assert.Equal("STATUS ONETIMESYNC.G1 BEGINSYNC", ask("SET ONETIMESYNC.G1 MASTER=5 SLAVE=6"))
+        Assert.Equal("STATUS ONETIMESYNC.G1 ENDSYNC", ask(Nothing))
+        Assert.Equal("STATUS SYNCGROUP.G1 UNSUBSCRIBED", ask("UNSUB SYNCGROUP.G1"))
+        Assert.Equal("ERROR IN COMMAND - Message Contains No Valid Controls FOO", ask("FOO"))
+        svc.PFCoreSyncGroups(0).Enabled = False
+    End Sub
+
+    <Fact>
+    Public Sub ControlProtocol_RefusesWhatItCannotDo()
+        Dim svc = ControlService()
+        Dim ask = StartControl(svc)
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("SUB SYNCGROUP.G1"))
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("UNSUB SYNCGROUP.G1"))
+        ask("LOGIN")
+        Assert.Equal("ERROR IN COMMAND2", ask("GET NOTHING"))
+        Assert.Equal("ERROR IN COMMAND5", ask("SET NOTHING=1"))
+        Assert.Equal("ERROR IN COMMAND1", ask("SUB SYNCGROUP.NOGROUP"))
+        Assert.Equal("ERROR IN COMMAND5", ask("SET SYNCGROUP.NOGROUP ENABLED=TRUE"))
+        ' A priority another client holds is refused; an unknown master or no slave is refused.
+        Assert.Equal("ERROR IN COMMAND5", ask("SET PATHFINDERCORECLIENT.5 PRIORITY=2"))
+        Assert.Equal("ERROR IN COMMAND5", ask("SET ONETIMESYNC.G1 MASTER=9 SLAVE=6"))
+        Assert.Equal("ERROR IN COMMAND5", ask("SET ONETIMESYNC.G1 MASTER=5 SLAVE=5"))
+        ' Ports and addresses are checked before they are taken.
+        Assert.Throws(Of ArgumentException)(Sub() svc.ControlProtocol.Port = 0)
+        Assert.Throws(Of ArgumentException)(Sub() svc.ControlProtocol.BindAddress = IPAddress.None)
+    End Sub
+
+#End Region
+
+#Region "J34 save settings"
+
+    Private Shared ReadOnly ServiceDir As String = Path.GetDirectoryName(GetType(RaldaLia).Assembly.Location)
+
+    ''' <summary>Runs SaveSettings on a copy of the shipped Settings.xml (changed by edit) and restores it.</summary>
+    Private Function SaveOn(svc As RaldaLia, edit As Func(Of String, String)) As XmlDocument
+        Dim file = Path.Combine(ServiceDir, "Settings.xml")
+        Dim shipped = IO.File.ReadAllText(file)
+        Try
+            IO.File.WriteAllText(file, edit(shipped))
+            Directory.CreateDirectory(Path.Combine(ServiceDir, "rules"))
+            svc.SaveSettings()
+            Dim xml As New XmlDocument
+            xml.Load(file)
+            Return xml
+        Finally
+            IO.File.WriteAllText(file, shipped)
+        End Try
+    End Function
+
+    Private Function SettingsService() As RaldaLia
+        Dim svc = NewService()
+        svc.TCPControlPort = 10200
+        svc.http = New Http With {.webuiMode = Http.webMode.[new], .LoggingEnabled = True}
+        svc.ControlProtocol = New ControlProtocol(svc)
+        svc.rulesEngine = New RaldaLiaRulesEngine(New List(Of Workflow) From {New Workflow With {.WorkflowName = "savetest", .Rules = New List(Of Rule) From {New Rule With {.RuleName = "r", .Expression = "true"}}}})
+        Dim group As New EmailGroup("ops", "")
+        group.Add("ops@example.com")
+        svc.mailsettings.emailGroups.Add(group)
+        svc.luaEngine.AddReceiver(New UdpRxDataChannel With {.Id = 1, .Name = "udp", .Port = 5000})
+        svc.luaEngine.AddReceiver(New TcpRxClientDataChannel With {.Id = 2, .Name = "tcp", .IPAddress = IPAddress.Loopback, .Port = 5001, .InitMsg = "hi" & vbTab})
+        Dim sync As New PathfinderSyncGroup With {.Name = "G", .PathfinderCoreClients = New List(Of Short) From {3, 4}}
+        sync.Properties.Add(New PathfinderSyncGroupProperty With {.PropertyPath = PropPath, .PropertyValues = "Source"})
+        svc.PFCoreSyncGroups.Add(sync)
+        Return svc
+    End Function
+
+    <Fact>
+    Public Sub J34_SaveSettingsWritesSettingsXmlAndRules()
+        Dim xml = SaveOn(SettingsService(), Function(s) s)
+        Dim g = xml.SelectSingleNode("/configuration/globalSettings")
+        Assert.Equal("10200", g("tcpControl").InnerText)
+        Assert.Equal("1", g("webMode").InnerText)
+        Assert.Equal("True", g("webApiLogging").InnerText)
+        Assert.Equal("ops@example.com", g.SelectSingleNode("mailGroups/mailGroup[name='ops']/addresss/address").InnerText)
+        Assert.Equal("5000", g.SelectSingleNode("UDPReceivers/UDPReceiver[Name='udp']/Port").InnerText)
+        Assert.Equal("hi\t", g.SelectSingleNode("TCPClientReceivers/TCPClientReceiver[Name='tcp']/InitMsg").InnerText)
+        Assert.Equal("Source", g.SelectSingleNode("PathfinderCoreSyncGroups/PathfinderCoreSyncGroup[Name='G']/Properties/Property[Path='" & PropPath & "']/Value").InnerText)
+        Assert.Equal(2, g.SelectNodes("PathfinderCoreSyncGroups/PathfinderCoreSyncGroup/PathfinderCoreInstances/PathfinderCoreInstance").Count)
+        Assert.Equal("127.0.0.1", g.SelectSingleNode("Redundancy/RemoteClient/Address").InnerText)
+        Dim rule = Path.Combine(ServiceDir, "rules", "savetest.json")
+        Assert.Equal("savetest", JsonConvert.DeserializeObject(Of List(Of Workflow))(IO.File.ReadAllText(rule))(0).WorkflowName)
+        IO.File.Delete(rule)
+    End Sub
+
+    <Fact>
+    Public Sub SaveSettings_CreatesOptionalElementsAndStopsOnMissingOnes()
+        Dim xml = SaveOn(SettingsService(), Function(s) Regex.Replace(s, "<(webPort|useSSL)>.*</\1>", ""))
+        Assert.Equal("0", xml.SelectSingleNode("/configuration/globalSettings/webPort").InnerText)
+        Assert.Equal("False", xml.SelectSingleNode("/configuration/globalSettings/useSSL").InnerText)
+        IO.File.Delete(Path.Combine(ServiceDir, "rules", "savetest.json"))
+        ' A required mail element missing stops the save before anything is written.
+        Dim file = Path.Combine(ServiceDir, "Settings.xml")
+        Dim shipped = IO.File.ReadAllText(file)
+        Dim broken = shipped.Replace("<mailServer>127.0.0.1</mailServer>", "")
+        Try
+            IO.File.WriteAllText(file, broken)
+            Assert.Throws(Of NullReferenceException)(Sub() SettingsService().SaveSettings())
+            Assert.Equal(broken, IO.File.ReadAllText(file))
+        Finally
+            IO.File.WriteAllText(file, shipped)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "J35 sync groups"
+
+    ''' <summary>
+    ''' Group "G" syncing Source of PropPath between two Pathfinder Core stand-ins holding 1 and 2;
+    ''' the set lines each stand-in receives go to its queue in sets.
+    ''' </summary>
+    Private Function SyncingService(a As PathfinderCoreServer, b As PathfinderCoreServer, sets As Dictionary(Of PathfinderCoreServer, Collections.Concurrent.ConcurrentQueue(Of String))) As PathfinderSyncGroup
+        Dim svc = NewService()
+        Dim group As New PathfinderSyncGroup With {.Name = "G", .SettleTimeSecs = 1, .PathfinderCoreClients = New List(Of Short) From {1, 2}}
+        svc.PFCoreSyncGroups.Add(group)
+        disposables.Add(New DisposeAction(Sub() group.Enabled = False))
+        b.Set(PropPath, "Source", "2")
+        For Each core In {a, b}
+            Dim queue As New Collections.Concurrent.ConcurrentQueue(Of String)
+            sets(core) = queue
+            AddHandler core.Received, Sub(line) If line.StartsWith("set ") Then queue.Enqueue(line)
+            Dim pf As New PathfinderCoreDataChannel With {.Id = If(core Is a, 1, 2), .IPAddress = IPAddress.Loopback, .Port = core.Port, .Username = "u", .Password = "p"}
+            svc.luaEngine.AddReceiver(pf)
+            disposables.Add(pf)
+            AddHandler pf.UpdateSyncGroups, Sub(s, e) svc.HandleSyncGroupUpdate(pf, e)
+            pf.Enabled = True
+        Next
+        group.Enabled = True
+        Assert.True(svc.AddSyncGroupProperty("G", PropPath, "Source"))
+        Assert.False(svc.AddSyncGroupProperty("G", PropPath, "Source"))
+        Dim values = group.Properties(0).PfCoreInstanceValues
+        Assert.True(WaitFor(Function() group.Syncing AndAlso values(1).PropertyValue = "1" AndAlso values(2).PropertyValue = "2"))
+        Return group
+    End Function
+
+    <Fact>
+    Public Sub J35_SyncGroupSetsAChangeOnTheOtherInstances()
+        Dim sets As New Dictionary(Of PathfinderCoreServer, Collections.Concurrent.ConcurrentQueue(Of String))
+        Using a As New PathfinderCoreServer(IPAddress.Loopback, 0), b As New PathfinderCoreServer(IPAddress.Loopback, 0)
+            Dim group = SyncingService(a, b, sets)
+            ' First reads are stored only: the group is out of sync and nothing was set.
+            Assert.False(group.InSync)
+            Assert.True(sets(a).IsEmpty AndAlso sets(b).IsEmpty)
+            a.Set(PropPath, "Source", "7")
+            Assert.True(WaitFor(Function() group.InSync))
+            Assert.StartsWith("set " & PropPath & " Source=7 $SETID=DM", sets(b).Single())
+            ' The echo of our own set went no further.
+            Assert.True(sets(a).IsEmpty)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SyncGroup_QuotesValuesAndStoresOnlyEchoesAndReadOnlyInstances()
+        Dim sets As New Dictionary(Of PathfinderCoreServer, Collections.Concurrent.ConcurrentQueue(Of String))
+        Using a As New PathfinderCoreServer(IPAddress.Loopback, 0), b As New PathfinderCoreServer(IPAddress.Loopback, 0)
+            Dim group = SyncingService(a, b, sets)
+            Dim values = group.Properties(0).PfCoreInstanceValues
+            a.Set(PropPath, "Source", "3", "$SETID=DM")
+            values(2).readOnly = True
+            b.Set(PropPath, "Source", "4")
+            Assert.True(WaitFor(Function() values(1).PropertyValue = "3" AndAlso values(2).PropertyValue = "4"))
+            Assert.True(sets(a).IsEmpty AndAlso sets(b).IsEmpty)
+            ' A value with a space is quoted in the set.
+            a.Set(PropPath, "Source", "x y")
+            Assert.True(WaitFor(Function() group.InSync))
+            Assert.StartsWith("set " & PropPath & " Source=""x y"" $SETID=DM", sets(b).Single())
+        End Using
+    End Sub
+
+#End Region
+
+    <Fact>
+    Public Sub J36_RuleRepliesOnTheChannelTheDataCameFrom()
+        Dim svc = NewService()
+        Dim rules = Path.GetTempFileName()
+        IO.File.WriteAllText(rules, "[{""WorkflowName"":""echo"",""Rules"":[{""RuleName"":""ping"",""Expression"":""data.StartsWith(\""PING\"")""," &
+                             """SuccessEvent"":""PONG {luaResult}"",""Properties"":{""luaFunction"":""pong""}}," &
+                             "{""RuleName"":""other"",""Expression"":""data.StartsWith(\""NO\"")"",""SuccessEvent"":""NO""}]}]")
+        svc.rulesEngine = New RaldaLiaRulesEngine(JsonConvert.DeserializeObject(Of List(Of Workflow))(IO.File.ReadAllText(rules)))
+        IO.File.Delete(rules)
+        svc.luaEngine.AddScript(New ScriptState With {.FunctionName = "pong", .DataReceiverId = 99, .Script = "function pong(data, id) return 'from ' .. id end"})
+        svc.luaEngine.EngineEnabled = True
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim channel As New TcpRxClientDataChannel With {.IPAddress = IPAddress.Loopback, .Port = CType(listener.LocalEndpoint, IPEndPoint).Port}
+        svc.luaEngine.AddReceiver(channel)
+        disposables.Add(channel)
+        AddHandler channel.DataReceived, Sub(s, e) svc.ProcessAPIReceive(e.Data, e.Length, channel.Id)
+        channel.Connect()
+        Using peer = listener.AcceptTcpClient()
+            listener.Stop()
+            peer.ReceiveTimeout = 5000
+            peer.GetStream().Write(Text.Encoding.ASCII.GetBytes("PING"), 0, 4)
+            Dim buffer(100) As Byte
+            Dim n = peer.GetStream().Read(buffer, 0, buffer.Length)
+            Assert.Equal("PONG from " & channel.Id, Text.Encoding.ASCII.GetString(buffer, 0, n))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J38_PasswordHashRoundTrip()
+        Dim stored = PasswordHash.Encode("s3cret pässwörd")
+        Assert.NotEqual("s3cret pässwörd", stored)
+        Assert.Equal("s3cret pässwörd", PasswordHash.Decode(stored))
+        ' Text that is no stored password decodes to nothing.
+        Assert.Equal("", PasswordHash.Decode("not a hash"))
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
+    Private Class DisposeAction
+        Implements IDisposable
+        Private ReadOnly action As Action
+        Public Sub New(action As Action)
+            Me.action = action
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            action()
+        End Sub
+    End Class
+
+End Class
