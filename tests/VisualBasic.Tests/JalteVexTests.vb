@@ -261,7 +261,7 @@ Public Class JalteVexTests
         With tlli.NagScreenConfig
             .WindowTitle = "Trial version"
             .MainLabelText = "This copy is not registered."
-            .CloseTimeout = 1
+            .CloseTimeout = 3
             .MoreInformationText = "A licence removes this screen."
             .PurchaseLink = "https://shop.example/"
             .PurchaseLinkText = "Buy now"
