@@ -8,6 +8,7 @@ using System.Net.Sockets;
 using System.Text;
 using LuaEngine;
 using Xunit;
+using static Await;
 
 // The data channels' own jobs: GPIO from Lua through the Axia channel (J14) and each channel kind
 // (J18), against sockets and files the tests open.
@@ -22,22 +23,6 @@ public class LuaEngineChannelTests
         int port = ((IPEndPoint)probe.LocalEndpoint).Port;
         probe.Stop();
         return port;
-    }
-
-    static T Next<T>(BlockingCollection<T> items)
-    {
-        Assert.True(items.TryTake(out var item, Wait), "timed out waiting for " + typeof(T).Name);
-        return item;
-    }
-
-    // Takes items until one matches, failing on timeout.
-    static T NextWhere<T>(BlockingCollection<T> items, Func<T, bool> match)
-    {
-        while (true)
-        {
-            var item = Next(items);
-            if (match(item)) return item;
-        }
     }
 
     static StreamReader Reader(TcpClient peer)

@@ -11,6 +11,7 @@ using log4net.Core;
 using LuaEngine;
 using MivoTec;
 using Xunit;
+using static Await;
 
 // The redundancy engine's jobs J1-J6 with real engines on the adapters va (10.77.0.1) and vb
 // (10.77.0.2) of the network namespace that tests/run makes; run elsewhere they find no adapter.
@@ -33,12 +34,6 @@ public class MivoTecTests
         var repository = LogManager.CreateRepository(Guid.NewGuid().ToString());
         BasicConfigurator.Configure(repository, log);
         MivoTecServer.Logger = LogManager.GetLogger(repository.Name, "MivoTec");
-    }
-
-    static T Next<T>(BlockingCollection<T> items)
-    {
-        Assert.True(items.TryTake(out var item, Wait), "timed out waiting for " + typeof(T).Name);
-        return item;
     }
 
     void AwaitLog(string part)

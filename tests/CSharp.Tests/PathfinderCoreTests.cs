@@ -8,27 +8,13 @@ using System.Text;
 using System.Threading;
 using LuaEngine;
 using Xunit;
+using static Await;
 
 // The Pathfinder Core client (J16) against the stand-in in stubs/PathfinderCore, the scheduler
 // channel (J17) and the sync-group model (J19), then the indi parsing they rest on.
 public class PathfinderCoreTests
 {
     static readonly TimeSpan Wait = TimeSpan.FromSeconds(10);
-
-    static T Next<T>(BlockingCollection<T> items)
-    {
-        Assert.True(items.TryTake(out var item, Wait), "timed out waiting for " + typeof(T).Name);
-        return item;
-    }
-
-    static T NextWhere<T>(BlockingCollection<T> items, Func<T, bool> match)
-    {
-        while (true)
-        {
-            var item = Next(items);
-            if (match(item)) return item;
-        }
-    }
 
     // The lines the stand-in receives, and a channel to it whose login states and updates are collected.
     static BlockingCollection<string> Lines(PathfinderCoreServer core)
