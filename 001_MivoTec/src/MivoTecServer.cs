@@ -287,6 +287,7 @@ namespace MivoTec
                         {
                             _address = ip;
                             Logger?.Info($"[RedundancyEngine] Bind adapter resolved to {_address}");
+                            tcpServer?.Disconnect(); // listens again below, on the new address
                         }
                         if (tcpServer != null)
                         {
@@ -480,7 +481,7 @@ namespace MivoTec
                         splitmessage[5].Replace("CONTROL_MODE=", "").Contains(ControlMode.auto.ToString()))
                     {
 
-                        if (Status == ServerStatus.main && ControlMode == ControlMode.auto)
+                        if (Status == ServerStatus.main && ControlMode == ControlMode.auto && LosesTie(splitmessage))
                         { 
                             Status = ServerStatus.standby;
                         }
@@ -488,7 +489,7 @@ namespace MivoTec
                     else if (splitmessage[1].Replace("MODE_UPDATE=", "").Contains(ServerStatus.standby.ToString()) &&
                         splitmessage[5].Replace("CONTROL_MODE=", "").Contains(ControlMode.auto.ToString()))
                     {
-                        if (Status == ServerStatus.standby && ControlMode == ControlMode.auto)
+                        if (Status == ServerStatus.standby && ControlMode == ControlMode.auto && LosesTie(splitmessage))
                         {
                             Status = ServerStatus.main;
                         }
@@ -596,6 +597,10 @@ namespace MivoTec
             return me.Address > remote.Address;                   // higher last-octet wins
         }
 
+        // A heartbeat from a peer in the same state: only the loser changes, as INIT_CONNECT decides.
+        private bool LosesTie(string[] splitmessage) =>
+            IPAddress.TryParse(splitmessage[3].Replace("BINDADDRESS=", ""), out IPAddress remoteAddress) && !AmIWinningAddress(remoteAddress, _address);
+
 
         public ServerStatus Status
         {
@@ -663,7 +668,7 @@ namespace MivoTec
 
                 if (splitmessage[1].Replace("MODE_UPDATE=", "") == "main" && splitmessage[5].Replace("CONTROL_MODE=", "") == "auto\n")
                 {
-                    if (Status == ServerStatus.main)
+                    if (Status == ServerStatus.main && LosesTie(splitmessage))
                     {
                         Status = ServerStatus.standby;
                     }
@@ -672,7 +677,7 @@ namespace MivoTec
                 if (splitmessage[1].Replace("MODE_UPDATE=", "") == "standby" && splitmessage[5].Replace("CONTROL_MODE=", "") == "auto\n")
                 {
 
-                    if (Status == ServerStatus.standby)
+                    if (Status == ServerStatus.standby && LosesTie(splitmessage))
                     {
                         Status = ServerStatus.main;
                     }

@@ -4,6 +4,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Threading;
 using log4net;
 using log4net.Appender;
 using log4net.Config;
@@ -96,14 +97,34 @@ public class MivoTecTests
     }
 
     [Fact]
-    public void J1_TiedPairSettlesOneMainOnTheHigherAddress()
+    public void J1_TiedPairSettlesOneMainOnTheHigherAddress_InEitherStartOrder()
     {
-        var (a, b) = TiedPair(17110);
-        using (a) using (b)
+        // Then neither turns (INIT_CONNECT may set a's standby once more).
+        void AssertSettled(Node a, Node b)
         {
-            Assert.Equal(ServerStatus.standby, Next(a.Statuses));
-            Assert.Equal(ServerStatus.main, Next(b.Statuses));
+            Thread.Sleep(3000);
+            Assert.DoesNotContain(ServerStatus.main, a.Statuses);
+            Assert.DoesNotContain(ServerStatus.standby, b.Statuses);
             Assert.Equal((ServerStatus.standby, ServerStatus.main), (a.Server.Status, b.Server.Status));
+        }
+        var (lower, higher) = TiedPair(17110);
+        using (lower) using (higher)
+        {
+            Assert.Equal(ServerStatus.standby, Next(lower.Statuses));
+            Assert.Equal(ServerStatus.main, Next(higher.Statuses));
+            AssertSettled(lower, higher);
+        }
+        // Higher first: a is main when its Timeout ends, until b's next dial brings b's INIT_CONNECT.
+        using (var b = new Node("vb", 17112, A, 17112, ServerStatus.main))
+        {
+            AwaitLog("listening on " + B + ":17112");
+            Assert.Equal((ConnectionStatus.Connecting, ConnectionStatus.Disconnected), (Next(b.Links), Next(b.Links)));
+            using (var a = new Node("va", 17112, B, 17112, ServerStatus.main))
+            {
+                Assert.Equal(ServerStatus.main, Next(b.Statuses));
+                NextWhere(a.Statuses, s => s == ServerStatus.standby);
+                AssertSettled(a, b);
+            }
         }
     }
 
@@ -174,7 +195,7 @@ public class MivoTecTests
     }
 
     [Fact]
-    public void J5_BindAdapterListensOnItsAddressAndRetriesAMissingOne()
+    public void J5_BindAdapterListensOnItsAddressFollowsANewOneAndRetriesAMissingOne()
     {
         using (new Node("va", 17160, B, 17169, ServerStatus.main))
         using (new Node("nosuch0", 17161, B, 17169, ServerStatus.main))
@@ -186,6 +207,16 @@ public class MivoTecTests
                 Assert.Contains("#BINDADDRESS=" + A + "#", new StreamReader(peer.GetStream()).ReadLine());
             }
             AssertRefused(B, 17160);
+
+            // The adapter gets a new address: the engine listens there instead.
+            void Ip(string args) => Process.Start("ip", args).WaitForExit();
+            Ip("addr del " + A + "/24 dev va"); Ip("addr add 10.77.0.3/24 dev va");
+            try
+            {
+                AwaitLog("listening on 10.77.0.3:17160");
+                new TcpClient("10.77.0.3", 17160).Close();
+            }
+            finally { Ip("addr del 10.77.0.3/24 dev va"); Ip("addr add " + A + "/24 dev va"); }
 
             AwaitLog("Adapter nosuch0 not ready (Down/no IPv4); retrying in 2s");
             foreach (var address in new[] { "127.0.0.1", A, B })
