@@ -31,7 +31,6 @@ Partial Public Class RaldaLia
             db = New LiteDatabase(IO.Path.Combine(dir, DatabaseFileName))
             ReadSettings(dir, True)
             AddHandler luaEngine.EmailEvent, AddressOf OnEmailEvent
-            AddHandler luaEngine.DataReceivedLogEvent, AddressOf OnLiveLog
             AddHandler luaEngine.LuaDebugMessage, AddressOf OnLuaDebugMessage
             For Each script In db.GetCollection(Of ScriptState)("scripts").FindAll().Where(Function(x) x.Enabled)
                 Try
@@ -112,17 +111,6 @@ Partial Public Class RaldaLia
             .Layout = New log4net.Layout.PatternLayout("%-5level %logger - %message")}
         syslog.ActivateOptions()
         CType(LogManager.GetRepository(GetType(RaldaLia).Assembly), log4net.Repository.Hierarchy.Hierarchy).Root.AddAppender(syslog)
-    End Sub
-
-    ''' <summary>Each message a channel received, to the web clients' live log.</summary>
-    Private Sub OnLiveLog(sender As Object, e As LiveLogEventArgs)
-        Try
-            Dim json As New JArray
-            json.Add(New JObject(New JProperty("liveLog", Http.GetJSONObjectParseErrors(e))))
-            http.BroadcastMessage(json.ToString)
-        Catch ex As Exception
-            logger.Error("Live log - " & ex.Message)
-        End Try
     End Sub
 
     ''' <summary>A script's Log, to the web clients that asked for debug messages.</summary>

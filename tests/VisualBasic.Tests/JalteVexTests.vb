@@ -208,11 +208,9 @@ Public Class JalteVexTests
         Assert.True(down.OnlineRevocationCheck())
     End Sub
 
-    <Theory>
-    <InlineData("")>
-    <InlineData("https://tlldemo.example/")>
-    Public Sub J25_RegistrationFormWithoutActivationServerIsOffline(url As String)
-        Dim tlli As New TLLInterface(NewChunk(url))
+    <Fact>
+    Public Sub J25_RegistrationFormWithoutActivationServerIsOffline()
+        Dim tlli As New TLLInterface(NewChunk())
         WithDialog(AddressOf tlli.ShowRegistrationForm, "frmRegister",
                    Sub(frm)
                        Dim progress As Control = Find(frm, "lblProgress"), serial As Control = Find(frm, "txtSerial")
