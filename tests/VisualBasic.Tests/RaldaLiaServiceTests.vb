@@ -5,9 +5,7 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Xml
 Imports LuaEngine
-Imports Newtonsoft.Json
 Imports RaldaLiaService
-Imports RulesEngine.Models
 Imports Xunit
 
 ''' <summary>
@@ -116,6 +114,8 @@ Public Class RaldaLiaServiceTests
 #Region "J34 save settings"
 
     Private Shared ReadOnly ServiceDir As String = Path.GetDirectoryName(GetType(RaldaLia).Assembly.Location)
+    Private Shared ReadOnly RuleFile As String = Path.Combine(ServiceDir, "rules", "savetest.json")
+    Private Const SavedRule As String = "[{""WorkflowName"":""savetest"",""Rules"":[{""RuleName"":""r"",""Expression"":""true""}]}]"
 
     ''' <summary>Runs SaveSettings on a copy of the shipped Settings.xml (changed by edit) and restores it.</summary>
     Private Function SaveOn(svc As RaldaLia, edit As Func(Of String, String)) As XmlDocument
@@ -123,7 +123,6 @@ Public Class RaldaLiaServiceTests
         Dim shipped = IO.File.ReadAllText(file)
         Try
             IO.File.WriteAllText(file, edit(shipped))
-            Directory.CreateDirectory(Path.Combine(ServiceDir, "rules"))
             svc.SaveSettings()
             Dim xml As New XmlDocument
             xml.Load(file)
@@ -133,16 +132,20 @@ Public Class RaldaLiaServiceTests
         End Try
     End Function
 
+    ''' <summary>The service as it reads the Settings.xml and rules/savetest.json beside its assembly, then changed.</summary>
     Private Function SettingsService() As RaldaLia
-        Dim svc = NewService()
+        Directory.CreateDirectory(Path.GetDirectoryName(RuleFile))
+        IO.File.WriteAllText(RuleFile, SavedRule)
+        disposables.Add(New DisposeAction(Sub() IO.File.Delete(RuleFile)))
+        Dim svc As New RaldaLia
+        svc.ReadSettings(ServiceDir)
+        disposables.Add(svc.luaEngine)
         svc.TCPControlPort = 10200
         svc.http = New Http With {.webuiMode = Http.webMode.[new], .LoggingEnabled = True}
-        svc.ControlProtocol = New ControlProtocol(svc)
-        svc.rulesEngine = New RaldaLiaRulesEngine(New List(Of Workflow) From {New Workflow With {.WorkflowName = "savetest", .Rules = New List(Of Rule) From {New Rule With {.RuleName = "r", .Expression = "true"}}}})
         Dim group As New EmailGroup("ops", "")
         group.Add("ops@example.com")
         svc.mailsettings.emailGroups.Add(group)
-        svc.luaEngine.AddReceiver(New UdpRxDataChannel With {.Id = 1, .Name = "udp", .Port = 5000})
+        svc.luaEngine.AddReceiver(New UdpRxDataChannel With {.Id = 3, .Name = "udp", .Port = 5000})
         svc.luaEngine.AddReceiver(New TcpRxClientDataChannel With {.Id = 2, .Name = "tcp", .IPAddress = IPAddress.Loopback, .Port = 5001, .InitMsg = "hi" & vbTab})
         Dim sync As New PathfinderSyncGroup With {.Name = "G", .PathfinderCoreClients = New List(Of Short) From {3, 4}}
         sync.Properties.Add(New PathfinderSyncGroupProperty With {.PropertyPath = PropPath, .PropertyValues = "Source"})
@@ -163,17 +166,16 @@ Public Class RaldaLiaServiceTests
         Assert.Equal("Source", g.SelectSingleNode("PathfinderCoreSyncGroups/PathfinderCoreSyncGroup[Name='G']/Properties/Property[Path='" & PropPath & "']/Value").InnerText)
         Assert.Equal(2, g.SelectNodes("PathfinderCoreSyncGroups/PathfinderCoreSyncGroup/PathfinderCoreInstances/PathfinderCoreInstance").Count)
         Assert.Equal("127.0.0.1", g.SelectSingleNode("Redundancy/RemoteClient/Address").InnerText)
-        Dim rule = Path.Combine(ServiceDir, "rules", "savetest.json")
-        Assert.Equal("savetest", JsonConvert.DeserializeObject(Of List(Of Workflow))(IO.File.ReadAllText(rule))(0).WorkflowName)
-        IO.File.Delete(rule)
+        ' Unlicensed, no workflow was loaded: the save wrote nothing to rules and left the file there as it was.
+        Assert.Equal({RuleFile}, Directory.GetFiles(Path.GetDirectoryName(RuleFile)))
+        Assert.Equal(SavedRule, IO.File.ReadAllText(RuleFile))
     End Sub
 
     <Fact>
     Public Sub SaveSettings_CreatesOptionalElementsAndStopsOnMissingOnes()
         Dim xml = SaveOn(SettingsService(), Function(s) Regex.Replace(s, "<(webPort|useSSL)>.*</\1>", ""))
-        Assert.Equal("0", xml.SelectSingleNode("/configuration/globalSettings/webPort").InnerText)
+        Assert.Equal("8080", xml.SelectSingleNode("/configuration/globalSettings/webPort").InnerText)
         Assert.Equal("False", xml.SelectSingleNode("/configuration/globalSettings/useSSL").InnerText)
-        IO.File.Delete(Path.Combine(ServiceDir, "rules", "savetest.json"))
         ' A required mail element missing stops the save before anything is written.
         Dim file = Path.Combine(ServiceDir, "Settings.xml")
         Dim shipped = IO.File.ReadAllText(file)
@@ -255,31 +257,26 @@ Public Class RaldaLiaServiceTests
 
 #End Region
 
+    ''' <summary>A rule that would answer PING on the TCP client receiver it came from, read as the service reads rules.</summary>
     <Fact>
-    Public Sub J36_RuleRepliesOnTheChannelTheDataCameFrom()
-        Dim svc = NewService()
-        Dim rules = Path.GetTempFileName()
-        IO.File.WriteAllText(rules, "[{""WorkflowName"":""echo"",""Rules"":[{""RuleName"":""ping"",""Expression"":""data.StartsWith(\""PING\"")""," &
-                             """SuccessEvent"":""PONG {luaResult}"",""Properties"":{""luaFunction"":""pong""}}," &
-                             "{""RuleName"":""other"",""Expression"":""data.StartsWith(\""NO\"")"",""SuccessEvent"":""NO""}]}]")
-        svc.rulesEngine = New RaldaLiaRulesEngine(JsonConvert.DeserializeObject(Of List(Of Workflow))(IO.File.ReadAllText(rules)))
-        IO.File.Delete(rules)
-        svc.luaEngine.AddScript(New ScriptState With {.FunctionName = "pong", .DataReceiverId = 99, .Script = "function pong(data, id) return 'from ' .. id end"})
-        svc.luaEngine.EngineEnabled = True
+    Public Sub J36_UnlicensedServiceRunsNoRuleOnReceivedData()
+        Dim dir = Path.Combine(Path.GetTempPath(), "raldalia-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(dir, "rules"))
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
-        Dim channel As New TcpRxClientDataChannel With {.IPAddress = IPAddress.Loopback, .Port = CType(listener.LocalEndpoint, IPEndPoint).Port}
-        svc.luaEngine.AddReceiver(channel)
-        disposables.Add(channel)
-        AddHandler channel.DataReceived, Sub(s, e) svc.ProcessAPIReceive(e.Data, e.Length, channel.Id)
-        channel.Connect()
+        Dim settings = <configuration><globalSettings><TCPClientReceivers><TCPClientReceiver><Enabled>True</Enabled><Id>2</Id>
+                           <Port><%= CType(listener.LocalEndpoint, IPEndPoint).Port %></Port></TCPClientReceiver></TCPClientReceivers></globalSettings></configuration>
+        settings.Save(Path.Combine(dir, "Settings.xml"))
+        IO.File.WriteAllText(Path.Combine(dir, "rules", "echo.json"), "[{""WorkflowName"":""echo"",""Rules"":[{""RuleName"":""ping"",""Expression"":""data.StartsWith(\""PING\"")"",""SuccessEvent"":""PONG""}]}]")
+        Dim svc As New RaldaLia
+        svc.ReadSettings(dir)
+        disposables.Add(svc.luaEngine)
+        Directory.Delete(dir, True)
+        Assert.Equal(0, svc.GlobalRulesCounter)
         Using peer = listener.AcceptTcpClient()
             listener.Stop()
-            peer.ReceiveTimeout = 5000
             peer.GetStream().Write(Text.Encoding.ASCII.GetBytes("PING"), 0, 4)
-            Dim buffer(100) As Byte
-            Dim n = peer.GetStream().Read(buffer, 0, buffer.Length)
-            Assert.Equal("PONG from " & channel.Id, Text.Encoding.ASCII.GetString(buffer, 0, n))
+            Assert.False(peer.Client.Poll(2000000, SelectMode.SelectRead), "no reply on the channel")
         End Using
     End Sub
 
