@@ -11,6 +11,7 @@ Imports Xunit
 ''' mono-service on a temp copy of its build output with its own Settings.xml and scripts in its
 ''' database. Then the branches of the settings reading, in process.
 ''' </summary>
+<Collection("RaldaLiaService")>
 Public Class ServiceStartTests
 
     Private Shared Function FreeTcpPort() As Integer
