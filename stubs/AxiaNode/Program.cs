@@ -3,7 +3,8 @@
 // address per port, answers "GPI", "GPO" and "CFG GPO" (all ports, or one with a port number)
 // from that state, takes "GPO <port> <pins>" and "CFG GPO <port> SRCA:\"<address>\"" to change
 // it and pushes the changed line to every connected client. "VER" names it; LOGIN is accepted
-// silently; anything else gets an ERROR line.
+// silently; anything else gets an ERROR line. The inputs change from outside, as a real node's do:
+// "GPI <port> <pins>" typed on its console sets them and is pushed the same way.
 //
 //   mono AxiaNode.exe [port (default 93)] [number of GPIO ports (default 8)]
 using System;
@@ -35,6 +36,7 @@ static class Program
             srca[p] = "";
         }
 
+        new Thread(ReadConsole) { IsBackground = true }.Start();
         var listener = new TcpListener(IPAddress.Any, port);
         listener.Start();
         Console.WriteLine("Axia node stand-in listening on port {0} with {1} GPIO ports", port, ports);
@@ -86,13 +88,8 @@ static class Program
             var table = command == "GPI" ? gpi : gpo;
             return Select(table, words.Length == 2 ? words[1] : null, (p, pins) => command + " " + p + " " + pins);
         }
-        if (command == "GPO" && words.Length == 3 && int.TryParse(words[1], out int port) && gpo.ContainsKey(port)
-            && Regex.IsMatch(words[2], "^[hlHL]{5}$"))
-        {
-            gpo[port] = words[2].ToLowerInvariant();
-            Push("GPO " + port + " " + gpo[port]);
+        if (command == "GPO" && SetPins(gpo, command, words))
             return new string[0];
-        }
         if (command == "CFG" && words.Length >= 2 && words[1].ToUpperInvariant() == "GPO")
         {
             if (words.Length <= 3)
@@ -106,6 +103,30 @@ static class Program
             }
         }
         return new[] { "ERROR 1000 \"bad command: " + line + "\"" };
+    }
+
+    /// <summary>"GPO|GPI port pins": sets that port's pins and pushes the changed line.</summary>
+    static bool SetPins(SortedDictionary<int, string> table, string command, string[] words)
+    {
+        if (words.Length != 3 || !int.TryParse(words[1], out int port) || !table.ContainsKey(port) || !Regex.IsMatch(words[2], "^[hlHL]{5}$"))
+            return false;
+        table[port] = words[2].ToLowerInvariant();
+        Push(command + " " + port + " " + table[port]);
+        return true;
+    }
+
+    static void ReadConsole()
+    {
+        string line;
+        while ((line = Console.ReadLine()) != null)
+        {
+            string[] words = line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            lock (sync)
+            {
+                if (!(words.Length > 0 && words[0].ToUpperInvariant() == "GPI" && SetPins(gpi, "GPI", words)))
+                    Console.WriteLine("console: GPI <port> <pins>, for example GPI 1 lhhhh");
+            }
+        }
     }
 
     static IEnumerable<string> Select(SortedDictionary<int, string> table, string port, Func<int, string, string> format)
