@@ -29,8 +29,8 @@ Partial Public Class Http
     Public debug As String
 
     Public Sub SendDataReceiverSummary()
-        ' Channels are enabled, and report their state, before the web server starts.
-        If httpsv Is Nothing Then Return
+        ' A channel's last status change may come after the web server stopped.
+        If Not httpsv.IsListening Then Return
         Dim receivers = RaldaLia.luaEngine.GetReceivers()
 
 

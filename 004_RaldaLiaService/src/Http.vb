@@ -22,7 +22,8 @@ Partial Public Class Http
     Public cssTheme As bootstrapTheme
 
     Public Sub BroadcastMessage(ByVal message As String)
-        If Not httpsv Is Nothing Then
+        ' A channel's last status change may come after the web server stopped: nothing is sent then.
+        If Not httpsv Is Nothing AndAlso httpsv.IsListening Then
             If Not httpsv.WebSocketServices("/") Is Nothing Then httpsv.WebSocketServices("/").Sessions.Broadcast(message)
             BroadcastDebugMessage(message)
         End If

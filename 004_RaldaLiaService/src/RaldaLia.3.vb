@@ -29,7 +29,7 @@ Partial Public Class RaldaLia
         Try
             logger.Info("RaldaLia starting in " & dir)
             db = New LiteDatabase(IO.Path.Combine(dir, DatabaseFileName))
-            ReadSettings(dir, True)
+            ReadSettings(dir)
             AddHandler luaEngine.EmailEvent, AddressOf OnEmailEvent
             AddHandler luaEngine.DataReceivedLogEvent, AddressOf OnLiveLog
             AddHandler luaEngine.LuaDebugMessage, AddressOf OnLuaDebugMessage
@@ -172,10 +172,10 @@ Partial Public Class RaldaLia
     ''' members they were saved from and creates the parts they describe: the Lua engine with each
     ''' receiver (added, joined to Http's handlers and connected when enabled), the sync groups, the
     ''' redundancy engine (started when enabled), the control protocol, the web server's settings, the
-    ''' blades and the rules. Missing elements keep their defaults. With startWeb the web server is
-    ''' started before any channel connects, since the channels' status changes go to it.
+    ''' blades and the rules. Missing elements keep their defaults. The web server is started before
+    ''' any channel connects, since the channels' status changes go to it.
     ''' </summary>
-    Public Sub ReadSettings(dir As String, Optional startWeb As Boolean = False)
+    Public Sub ReadSettings(dir As String)
         Dim xml As New XmlDocument
         xml.Load(IO.Path.Combine(dir, "Settings.xml"))
         Dim gs As XmlNode = xml.SelectSingleNode("/configuration/globalSettings")
@@ -221,7 +221,7 @@ Partial Public Class RaldaLia
             .useSsl = useSSL, .LoggingEnabled = Flag(gs, "webApiLogging"),
             .cssTheme = ParseEnum(Of Http.bootstrapTheme)(Setting(gs, "webTheme", "0")),
             .webuiMode = ParseEnum(Of Http.webMode)(Setting(gs, "webMode", "0")), .db = db}
-        If startWeb Then http.Start(sslCertPath, sslCertPass)
+        http.Start(sslCertPath, sslCertPass)
         ControlProtocol = New ControlProtocol(Me) With {.Name = "Control Protocol", .LoggingEnabled = Flag(gs, "tcpControlLogging")}
 
         For Each n As XmlNode In gs.SelectNodes("UDPReceivers/UDPReceiver")

@@ -94,10 +94,17 @@ Public Class ServiceStartTests
             End Try
         End Sub
 
-        ''' <summary>Stops the service as its users do (SIGTERM to the pid in the lock file).</summary>
-        Public Sub [Stop]()
+        ''' <summary>
+        ''' Stops the service as its users do (SIGTERM to the pid in the lock file); with endLink the
+        ''' test's end of receiver 2 closes as soon as onstop's STOP arrives, while the service stops.
+        ''' </summary>
+        Public Sub [Stop](Optional endLink As Boolean = False)
             Process.Start(New ProcessStartInfo("sh", "-c ""kill $(cat service.lock)""") With {.WorkingDirectory = Dir, .UseShellExecute = False}).WaitForExit()
-            Assert.True(service.WaitForExit(30000), "the service ends: " & String.Join(vbLf, output))
+            If endLink Then
+                Assert.Equal("STOP", Lines.ReadLine())
+                client.Close()
+            End If
+            Assert.True(service.WaitForExit(30000) AndAlso service.ExitCode = 0, "the service ends cleanly: " & String.Join(vbLf, output))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -125,8 +132,7 @@ Public Class ServiceStartTests
             SendDatagram(run.UdpPort, "ping")
             Assert.Equal("GOT ping ON 1", run.Lines.ReadLine())
 
-            run.Stop()
-            Assert.Equal("STOP", run.Lines.ReadLine())
+            run.Stop(endLink:=True)
             For Each port In {run.ControlPort, run.WebPort}
                 Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", port).Close())
             Next
@@ -219,8 +225,8 @@ Public Class ServiceStartTests
         Dim dir = Path.Combine(Path.GetTempPath(), "raldalia-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(dir, "rules"))
         Dim onPort = FreeUdpPort(), offPort = FreeUdpPort()
-        ' No Redundancy section, no webPort, no keepsLogsForDays.
-        Dim settings = <configuration><globalSettings>
+        ' No Redundancy section, no keepsLogsForDays.
+        Dim settings = <configuration><globalSettings><webPort><%= FreeTcpPort() %></webPort>
                            <webTheme>1</webTheme><pfSyncLoggingLevel>Verbose</pfSyncLoggingLevel>
                            <UDPReceivers>
                                <UDPReceiver><Enabled>True</Enabled><Id>1</Id><Port><%= onPort %></Port></UDPReceiver>
@@ -238,7 +244,6 @@ Public Class ServiceStartTests
         Dim svc As New RaldaLia
         svc.ReadSettings(dir)
         Try
-            Assert.Equal(8080, svc.WebPort)
             Assert.Equal(30, svc.keepsLogsForDays)
             Assert.Equal(Http.bootstrapTheme.dark, svc.http.cssTheme)
             Assert.Equal(PathfinderSyncGroup.LoggingLevelEnum.Verbose, svc.GlobalLoggingLevel)
@@ -266,6 +271,7 @@ Public Class ServiceStartTests
             Assert.Equal(0, svc.GlobalRulesCounter)
         Finally
             svc.luaEngine.Dispose()
+            svc.http.Stop()
             Directory.Delete(dir, True)
         End Try
     End Sub

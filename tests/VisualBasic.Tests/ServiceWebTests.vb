@@ -48,11 +48,9 @@ Public Class ServiceWebTests
                            </PathfinderCoreSyncGroup></PathfinderCoreSyncGroups>
                        </globalSettings></configuration>
         settings.Save(Path.Combine(dir, "Settings.xml"))
-        svc.ReadSettings(dir)
         svc.db = New LiteDB.LiteDatabase(Path.Combine(dir, RaldaLia.DatabaseFileName))
-        svc.http.db = svc.db
+        svc.ReadSettings(dir)
         svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin", .Password = PasswordHash.Encode("s3cret"), .isAdmin = True})
-        svc.http.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
