@@ -349,6 +349,16 @@ Partial Public Class Http
     Private Sub Pathfinder_SyncGroup_UpdateSyncGroup(sender_ As Object, x As UpdateSyncGroupEventArgs)
         RaldaLia.HandleSyncGroupUpdate(DirectCast(sender_, PathfinderCoreDataChannel), x)
     End Sub
+
+    Private Sub Pathfinder_SendToWebSockets(sender_ As Object, x As WebSocketSendEventArgs)
+        BroadcastPFCoreMessage(x.data, DirectCast(sender_, PathfinderCoreDataChannel).Id)
+    End Sub
+
+    Private Sub RaldaLia_DataReceived_axia(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
+        Dim controlvalues As New JArray
+        controlvalues.Add(New JObject(New JProperty("axia", Encoding.ASCII.GetString(x.Data, 0, x.Length))))
+        BroadcastAxiaMessage(controlvalues.ToString)
+    End Sub
     Private Sub tcpserverStatusChanged(tcpclientObject As Object, tcpclientObjectArgs As ConnectedClientChangedEventArgs)
 
         Dim controlvalues As New JArray

@@ -32,8 +32,9 @@ Partial Public Class Http
 
     ''' <summary>
     ''' Joins a data channel's or a sync group's events to this server's handlers: status changes go
-    ''' to the web clients, received data to the rules (ProcessAPIReceive), Pathfinder Core updates
-    ''' to the sync groups.
+    ''' to the web clients, received data to the rules (ProcessAPIReceive) and an Axia node's to the
+    ''' web clients that asked for it, Pathfinder Core updates to the sync groups and its browse tree
+    ''' to the /pfCoreClient sessions of that receiver.
     ''' </summary>
     Public Sub JoinHandlers(source As Object)
         If TypeOf source Is PathfinderSyncGroup Then
@@ -45,11 +46,15 @@ Partial Public Class Http
         If TypeOf source Is TcpRxClientDataChannel Then
             AddHandler DirectCast(source, TcpRxClientDataChannel).ConnectionStatusChanged, AddressOf tcpDataReceiverStatusChanged
         End If
+        If TypeOf source Is AxiaRxDataChannel Then
+            AddHandler DirectCast(source, AxiaRxDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_axia
+        End If
         If TypeOf source Is PathfinderCoreDataChannel Then
             Dim pf = DirectCast(source, PathfinderCoreDataChannel)
             AddHandler pf.OnEnabledStatusChanged, AddressOf RaldaLia_DataReceived_pathfindertcpclient
             AddHandler pf.UpdateSyncGroups, AddressOf Pathfinder_SyncGroup_UpdateSyncGroup
             AddHandler pf.DataReceived, AddressOf RaldaLia_DataReceived_pathfinderSync8
+            AddHandler pf.SendToWebSockets, AddressOf Pathfinder_SendToWebSockets
         ElseIf TypeOf source Is TcpRxClientDataChannel Then
             AddHandler DirectCast(source, TcpRxClientDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_pathfindertcpclient3
         ElseIf TypeOf source Is TcpRxServerDataChannel Then

@@ -22,16 +22,18 @@ Public Class ServiceWebTests
     Private ReadOnly svc As New RaldaLia
     Private ReadOnly core As New PathfinderCoreServer(IPAddress.Loopback, 0)
     Private ReadOnly coreLines As New BlockingCollection(Of String)
+    Private ReadOnly axia As New TcpListener(IPAddress.Loopback, 0)
     Private ReadOnly sockets As New List(Of IDisposable)
     Private ReadOnly url As String
 
     ''' <summary>
-    ''' Settings with a UDP receiver, a Pathfinder Core instance (Id 3, the stand-in) and sync group
-    ''' "G" of that instance; user "admin" with password "s3cret" in "users".
+    ''' Settings with a UDP receiver, a Pathfinder Core instance (Id 3, the stand-in), sync group "G"
+    ''' of that instance and an Axia receiver (to axia); user "admin" with password "s3cret" in "users".
     ''' </summary>
     Public Sub New()
         If Engine.Logger Is Nothing Then Engine.Logger = log4net.LogManager.GetLogger("tests")
         AddHandler core.Received, Sub(line) coreLines.Add(line)
+        axia.Start()
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
@@ -39,7 +41,8 @@ Public Class ServiceWebTests
         url = "127.0.0.1:" & port
         Directory.CreateDirectory(dir)
         Dim settings = <configuration><globalSettings>
-                           <webPort><%= port %></webPort>
+                           <webPort><%= port %></webPort><useAxia>True</useAxia>
+                           <AxiaReceivers><AxiaReceiver><Id>4</Id><Port><%= CType(axia.LocalEndpoint, IPEndPoint).Port %></Port></AxiaReceiver></AxiaReceivers>
                            <UDPReceivers><UDPReceiver><Id>1</Id><Name>udp in</Name><Port>0</Port></UDPReceiver></UDPReceivers>
                            <PathfinderCoreInstances><PathfinderCore><Enabled>True</Enabled><Id>3</Id><Name>core</Name><Address>127.0.0.1</Address>
                                <Port><%= core.Port %></Port><Username>u</Username><Password>p</Password></PathfinderCore></PathfinderCoreInstances>
@@ -61,6 +64,7 @@ Public Class ServiceWebTests
         svc.redundantServer.Dispose()
         svc.db.Dispose()
         core.Dispose()
+        axia.Stop()
         Directory.Delete(dir, True)
     End Sub
 
@@ -169,9 +173,17 @@ Public Class ServiceWebTests
 
         Dim ws = OpenSocket("/")
         Assert.NotNull(ws.Await(Function(m) m.Contains("dataReceiverSummary") AndAlso m.Contains("UDP Server")))
+        ws.Socket.Send("{""control"":""axiamsgon""}")
         ws.Socket.Send("{""control"":""debugmsgon""}")
         Assert.NotNull(ws.Await(Function(m) m = "Websocket Debug ON"))
         Assert.NotNull(ws.Await(Function(m) m.Contains("""ServiceUptime""")))
+        ' An Axia line goes only to the sessions that asked; the node's close after it goes to all.
+        Dim other = OpenSocket("/")
+        Using node = axia.AcceptTcpClient()
+            node.GetStream().Write(Text.Encoding.ASCII.GetBytes("GPO 2 lhhhh" & vbCrLf), 0, 13)
+        End Using
+        Assert.NotNull(ws.Await(Function(m) m.Contains("GPO 2 lhhhh")))
+        Assert.Contains("tcpclientdatareceiver", other.Await(Function(m) m.Contains("GPO 2 lhhhh") OrElse m.Contains("tcpclientdatareceiver")))
     End Sub
 
     <Fact>
@@ -179,8 +191,9 @@ Public Class ServiceWebTests
         Dim ws = OpenSocket("/pfCoreClient")
         ws.Socket.Send("{""pfCoreID"": 3}")
         Assert.NotNull(ws.Await(Function(m) m.Contains("Subscribed to DataReceiver 3")))
-        ws.Socket.Send("{""TreeNode"": ""Routers#1""}")
-        Assert.NotNull(Take(coreLines, Function(l) l.StartsWith("get Routers#1 $MAX_DEPTH=1")))
+        ws.Socket.Send("{""TreeNode"": """ & PropPath & """}")
+        Assert.NotNull(Take(coreLines, Function(l) l.StartsWith("get " & PropPath & " $MAX_DEPTH=1")))
+        Assert.NotNull(ws.Await(Function(m) m.Contains("Studio A")))
         Dim file = Path.Combine(Path.GetDirectoryName(GetType(RaldaLia).Assembly.Location), "Settings.xml")
         Dim shipped = IO.File.ReadAllText(file)
         Try

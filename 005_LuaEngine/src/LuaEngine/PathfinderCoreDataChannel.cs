@@ -494,7 +494,7 @@ namespace LuaEngine
 
 		/// <summary>
 		/// Handles indi lines: error replies, the services-loaded flag, and otherwise property
-		/// updates passed to sync groups.
+		/// updates, built into PropertyTree for SendToWebSockets and passed to sync groups.
 		/// </summary>
 		private void HandleIndiMessages(string line, int txid)
         {
@@ -547,6 +547,9 @@ namespace LuaEngine
             }
             else
             {
+                // The browse tree: dots inside IPs, times and bracketed lists become '*', so
+                // splitting the path on '.' does not cut through those values.
+                SendToWebSockets?.Invoke(this, new WebSocketSendEventArgs() { data = HandleIndiUpdate(ParseOutProperties(line.Substring(4).Trim()), PropertyTree) });
                 // Expected form: "indi <path> <props>". Lines with fewer than three parts are
                 // ignored.
                 var msgs = line.Split(new[] { ' ' }, 3);
