@@ -31,14 +31,13 @@ Partial Public Class Http
         Dim aduserGroup As String = ""
         expirey = expirey.Add(New TimeSpan(1, 0, 0, 0, 0))
         If data.Contains("member_name") And data.Contains("member_password") Then
-            data = System.Uri.UnescapeDataString(data)
             Dim bits As String() = data.Split("&")
-            m_name = bits(0).Replace("member_name=", "")
+            m_name = System.Uri.UnescapeDataString(bits(0).Replace("member_name=", ""))
             If m_name.Contains("\") Then
                 addomain = Left(m_name, m_name.IndexOf("\"))
                 m_name = m_name.Replace(addomain, "").Replace("\", "")
             End If
-            m_password = bits(1).Replace("member_password=", "").Replace("+", " ").Replace("%2B", "+")
+            m_password = System.Uri.UnescapeDataString(bits(1).Replace("member_password=", "").Replace("+", " "))
             Dim col = db.GetCollection(Of csuser)("users")
             col.EnsureIndex(Function(x) x.Username)
             Dim dbuser = col.Find(Function(x) x.Username.ToLower.Equals(m_name.ToLower), 0, Integer.MaxValue) 'use the index, users has to be property on csproject definition for it to work

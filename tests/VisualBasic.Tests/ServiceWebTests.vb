@@ -28,7 +28,7 @@ Public Class ServiceWebTests
 
     ''' <summary>
     ''' Settings with a UDP receiver, a Pathfinder Core instance (Id 3, the stand-in), sync group "G"
-    ''' of that instance and an Axia receiver (to axia); user "admin" with password "s3cret" in "users".
+    ''' of that instance and an Axia receiver (to axia); user "admin" with password "s3+c&t" in "users".
     ''' </summary>
     Public Sub New()
         If Engine.Logger Is Nothing Then Engine.Logger = log4net.LogManager.GetLogger("tests")
@@ -53,7 +53,7 @@ Public Class ServiceWebTests
         settings.Save(Path.Combine(dir, "Settings.xml"))
         svc.db = New LiteDB.LiteDatabase(Path.Combine(dir, RaldaLia.DatabaseFileName))
         svc.ReadSettings(dir)
-        svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin", .Password = PasswordHash.Encode("s3cret"), .isAdmin = True})
+        svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin", .Password = PasswordHash.Encode("s3+c&t"), .isAdmin = True})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -92,7 +92,7 @@ Public Class ServiceWebTests
     End Function
 
     Private Function Login() As String
-        Return Fetch("/", "member_name=admin&member_password=s3cret").Session
+        Return Fetch("/", "member_name=admin&member_password=s3%2Bc%26t").Session
     End Function
 
     ''' <summary>A websocket client on path whose messages Await takes.</summary>
@@ -135,7 +135,7 @@ Public Class ServiceWebTests
         Dim wrong = Fetch("/", "member_name=admin&member_password=nope")
         Assert.Contains("<div id=""error-message"">Error Wrong Password</div>", wrong.Body)
         Assert.Null(wrong.Session)
-        Dim ok = Fetch("/", "member_name=admin&member_password=s3cret")
+        Dim ok = Fetch("/", "member_name=admin&member_password=s3%2Bc%26t")
         Assert.NotNull(ok.Session)
         Dim index = "<title>" & Dns.GetHostName() & "</title>"
         Assert.Contains(index, ok.Body)
