@@ -29,8 +29,8 @@ Partial Public Class Http
     Public debug As String
 
     Public Sub SendDataReceiverSummary()
-        ' Channels are enabled, and report their state, before the web server starts.
-        If httpsv Is Nothing Then Return
+        ' A channel's last status change may come after the web server stopped.
+        If Not httpsv.IsListening Then Return
         Dim receivers = RaldaLia.luaEngine.GetReceivers()
 
 
@@ -348,6 +348,16 @@ Partial Public Class Http
 
     Private Sub Pathfinder_SyncGroup_UpdateSyncGroup(sender_ As Object, x As UpdateSyncGroupEventArgs)
         RaldaLia.HandleSyncGroupUpdate(DirectCast(sender_, PathfinderCoreDataChannel), x)
+    End Sub
+
+    Private Sub Pathfinder_SendToWebSockets(sender_ As Object, x As WebSocketSendEventArgs)
+        BroadcastPFCoreMessage(x.data, DirectCast(sender_, PathfinderCoreDataChannel).Id)
+    End Sub
+
+    Private Sub RaldaLia_DataReceived_axia(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
+        Dim controlvalues As New JArray
+        controlvalues.Add(New JObject(New JProperty("axia", Encoding.ASCII.GetString(x.Data, 0, x.Length))))
+        BroadcastAxiaMessage(controlvalues.ToString)
     End Sub
     Private Sub tcpserverStatusChanged(tcpclientObject As Object, tcpclientObjectArgs As ConnectedClientChangedEventArgs)
 
