@@ -139,6 +139,7 @@ Public Class RaldaLiaServiceTests
         disposables.Add(New DisposeAction(Sub() IO.File.Delete(RuleFile)))
         Dim svc As New RaldaLia
         svc.ReadSettings(ServiceDir)
+        svc.http.Stop()
         disposables.Add(svc.luaEngine)
         svc.TCPControlPort = 10200
         svc.http = New Http With {.webuiMode = Http.webMode.[new], .LoggingEnabled = True}
@@ -264,13 +265,14 @@ Public Class RaldaLiaServiceTests
         Directory.CreateDirectory(Path.Combine(dir, "rules"))
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
-        Dim settings = <configuration><globalSettings><TCPClientReceivers><TCPClientReceiver><Enabled>True</Enabled><Id>2</Id>
+        Dim settings = <configuration><globalSettings><webPort><%= FreePort() %></webPort><TCPClientReceivers><TCPClientReceiver><Enabled>True</Enabled><Id>2</Id>
                            <Port><%= CType(listener.LocalEndpoint, IPEndPoint).Port %></Port></TCPClientReceiver></TCPClientReceivers></globalSettings></configuration>
         settings.Save(Path.Combine(dir, "Settings.xml"))
         IO.File.WriteAllText(Path.Combine(dir, "rules", "echo.json"), "[{""WorkflowName"":""echo"",""Rules"":[{""RuleName"":""ping"",""Expression"":""data.StartsWith(\""PING\"")"",""SuccessEvent"":""PONG""}]}]")
         Dim svc As New RaldaLia
         svc.ReadSettings(dir)
         disposables.Add(svc.luaEngine)
+        disposables.Add(New DisposeAction(AddressOf svc.http.Stop))
         Directory.Delete(dir, True)
         Assert.Equal(0, svc.GlobalRulesCounter)
         Using peer = listener.AcceptTcpClient()
