@@ -57,9 +57,11 @@ public class PathfinderCoreTests
             Assert.Matches(@"^sub Routers#1\.Destinations#1 Source \$TXID=\d+$", NextWhere(lines, l => l.StartsWith("sub")));
             string failed = NextWhere(lines, l => l.StartsWith("sub"));
             Assert.Matches(@"^sub Routers#9 Source \$TXID=\d+$", failed);
-            Assert.True(SpinWait.SpinUntil(() => ch.ErrorList.Count > 0, Wait));
-            Assert.Equal(failed, ch.ErrorList[0].Message);
-            Assert.Equal("indi NONE Routers#9 Source", ch.ErrorList[0].ErrorLine);
+            // The channel's thread adds to ErrorList: its count may show before the item does.
+            ErrorMessageData error = null;
+            Assert.True(SpinWait.SpinUntil(() => (error = ch.ErrorList.FirstOrDefault()) != null, Wait));
+            Assert.Equal(failed, error.Message);
+            Assert.Equal("indi NONE Routers#9 Source", error.ErrorLine);
 
             ch.SendSet("Routers#1.Destinations#1 Source=<#UNDEFINED#>");
             ch.SendSyncSet("Routers#1.Destinations#1 Source=7");
