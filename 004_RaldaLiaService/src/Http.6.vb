@@ -14,9 +14,9 @@ Partial Public Class Http
         Dim page As IO.Stream = Nothing
         Try
             If e.Request.HttpMethod = "POST" Then
-                Using reader As New IO.StreamReader(e.Request.InputStream, e.Request.ContentEncoding)
-                    body = processintialGet(reader.ReadToEnd(), res.OutputStream, New DordaTroHttpListnerResponse(res), path)
-                End Using
+                ' The request stream stays open: closing it would end the kept-alive connection.
+                Dim form = New IO.StreamReader(e.Request.InputStream, e.Request.ContentEncoding).ReadToEnd()
+                body = processintialGet(form, res.OutputStream, New DordaTroHttpListnerResponse(res), path)
             Else
                 Dim ext As New ExtendedCookie With {.cookie = e.Request.Cookies}
                 If Not readCookies(ext) OrElse Not checkIsLoggedIn(ext) Then
