@@ -13,7 +13,10 @@ Public Class ControlProtocol
     Public clients As New List(Of TcpRxClientDataChannel)
     Public Event ConnectedClientChanged As EventHandler(Of ConnectedClientChangedEventArgs)
     Public messageReceived, whoDisconnected, whoConnected As String
-    Public whologgedin As Boolean
+    ''' <summary>The clients that logged in: each client logs in for itself.</summary>
+    Public whologgedin As New Concurrent.ConcurrentDictionary(Of TcpRxClientDataChannel, Boolean)
+    ''' <summary>Per client, the text after its last line end, which the next read completes.</summary>
+    Private pending As New Concurrent.ConcurrentDictionary(Of TcpRxClientDataChannel, String)
     <JsonIgnore>
     Public dmorph As RaldaLia
 
@@ -23,7 +26,9 @@ Public Class ControlProtocol
 
     ReadOnly Property ConnectedClients As IPEndPoint()
         Get
-            Return clients.Select(Function(client) client.RemoteEndpoint).ToArray()
+            SyncLock clients
+                Return clients.Select(Function(client) client.RemoteEndpoint).ToArray()
+            End SyncLock
         End Get
     End Property
 
@@ -36,7 +41,7 @@ Public Class ControlProtocol
             End If
             _port = value
             If IsConnected Then
-                clients.Clear()
+                Disconnect()
                 Connect()
             End If
         End Set
@@ -52,7 +57,7 @@ Public Class ControlProtocol
             End If
             _bindaddress = value
             If IsConnected Then
-                clients.Clear()
+                Disconnect()
                 Connect()
             End If
         End Set
@@ -98,7 +103,9 @@ Public Class ControlProtocol
             Engine.Logger?.Debug($"{ToString()} TX:{"ALL CLIENTS"} {msg}")
         End If
 
-        clients.ForEach(Sub(clients) If clients.IsConnected() Then clients.Send(msg))
+        SyncLock clients
+            clients.ForEach(Sub(clients) If clients.IsConnected() Then clients.Send(msg))
+        End SyncLock
     End Sub
     Private Sub AcceptTcpClient(ByVal ar As IAsyncResult)
         Try
@@ -108,7 +115,9 @@ Public Class ControlProtocol
             AddHandler channel.DataReceived, AddressOf RxClient_DataReceived
             AddHandler channel.ConnectionException, AddressOf RxClient_ConnectionException
             AddHandler channel.ConnectionEnded, AddressOf RxClient_ConnectionEnded
-            clients.Add(channel)
+            SyncLock clients
+                clients.Add(channel)
+            End SyncLock
             channel.Connect()
             RaiseEvent NewClientConnected(Me, channel)
 
@@ -132,13 +141,22 @@ Public Class ControlProtocol
     Private Sub RxClient_ConnectionEnded(ByVal sender As Object, ByVal __ As EventArgs)
         Dim socket As TcpRxClientDataChannel = sender
         Engine.Logger?.Info($"{ToString()} Connection ended {socket.RemoteEndpoint.ToString()}")
-        clients.Remove(socket)
+        SyncLock clients
+            clients.Remove(socket)
+        End SyncLock
+        whologgedin.TryRemove(socket, Nothing)
+        pending.TryRemove(socket, Nothing)
     End Sub
     Private Sub RxClient_DataReceived(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
         If LoggingEnabled Then Engine.Logger?.Debug($"{ToString()} RX:{e.Source} {Encoding.UTF8.GetString(e.Data, 0, e.Length)}")
 
-        Dim client As TcpRxClientDataChannel = clients.ToList().Find(Function(x) x.Port = e.Port)
-        ProcessMessage(Encoding.UTF8.GetString(e.Data, 0, e.Length), client)
+        Dim client As TcpRxClientDataChannel = sender
+        Dim text As String = Encoding.UTF8.GetString(e.Data, 0, e.Length)
+        ' A command split over two reads waits for its line end.
+        If pending.ContainsKey(client) Then text = pending(client) & text
+        pending(client) = text.Substring(text.LastIndexOfAny({ControlChars.Cr, ControlChars.Lf}) + 1)
+        text = text.Substring(0, text.Length - pending(client).Length)
+        If text <> "" Then ProcessMessage(text, client)
 
     End Sub
 
@@ -146,10 +164,14 @@ Public Class ControlProtocol
         If IsConnected = True Then
             IsConnected = False
             server?.Stop()
-            For Each client In clients.ToArray()
-                client.Disconnect()
-            Next
-            clients.Clear()
+            SyncLock clients
+                For Each client In clients.ToArray()
+                    client.Disconnect()
+                Next
+                clients.Clear()
+            End SyncLock
+            whologgedin.Clear()
+            pending.Clear()
         End If
 
     End Sub
@@ -222,22 +244,24 @@ Public Class ControlProtocol
                     End If
 
                     If splitString(0) = "LOGIN" Then
-                        whologgedin = True
-                        SendMessage("USER LOGGED IN" & vbCrLf, client)
-                        If splitString.Count > 1 Then
-                            If splitString(1) = "user" Then
-                                whologgedin = True
-                            End If
+                        ' LOGIN <user> <password>: a user of the service's database, with its stored password.
+                        If splitString.Count > 2 AndAlso Helpers.IsStoredUserPassword(dmorph.db, splitString(1), splitString(2)) Then
+                            whologgedin(client) = True
+                            SendMessage("USER LOGGED IN" & vbCrLf, client)
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, client)
                         End If
                     ElseIf splitString(0) = "SET" Then
                         ' Handle the Set Messages now
                         ' SET Variable1=3,Hello=5,Hey=HOW
-                        If process_set_messages(messages(i)) = False Then
+                        If Not whologgedin.ContainsKey(client) Then
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, client)
+                        ElseIf process_set_messages(messages(i)) = False Then
                             SendMessage("ERROR IN COMMAND5" & vbCrLf, client)
                         End If
                     ElseIf splitString(0) = "ADD" Then
                         ' Handle the ADD Messages now
-                        If whologgedin Then
+                        If whologgedin.ContainsKey(client) Then
                             If process_add_messages(messages(i)) = False Then
                                 SendMessage("ERROR IN COMMAND4" & vbCrLf, client)
                             End If
@@ -246,7 +270,7 @@ Public Class ControlProtocol
                         End If
                     ElseIf splitString(0) = "DEL" Then
                         'Handle the Reset message
-                        If whologgedin Then
+                        If whologgedin.ContainsKey(client) Then
                             If process_del_messages(messages(i)) = False Then
                                 SendMessage("ERROR IN COMMAND3" & vbCrLf, client)
                             End If
@@ -260,7 +284,7 @@ Public Class ControlProtocol
                         End If
                     ElseIf splitString(0) = "SUB" Then
                         ' Handle the Subscribe Message
-                        If whologgedin Then
+                        If whologgedin.ContainsKey(client) Then
                             If process_sub_messages(messages(i), client) = False Then
                                 SendMessage("ERROR IN COMMAND1" & vbCrLf, client)
                             End If
@@ -269,7 +293,7 @@ Public Class ControlProtocol
                         End If
                     ElseIf splitString(0) = "UNSUB" Then
                         ' Handle the UnSubscribe Message
-                        If whologgedin Then
+                        If whologgedin.ContainsKey(client) Then
                             If process_unsub_messages(messages(i), client) = False Then
                                 SendMessage("ERROR IN COMMAND6" & vbCrLf, client)
                             End If
@@ -473,7 +497,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
                 If settingOutput(idx) = "" Then
                     Continue For
                 End If
-                If idx = 0 Then
+                If sendBackString = "" Then
                     sendBackString = settingOutput(idx).ToUpper()
                 Else
                     sendBackString = sendBackString & "," & settingOutput(idx).ToUpper()
@@ -674,7 +698,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
                     group.SubscribedConnections.ToList().ForEach(Sub(channel) channel.Send("STATUS ONETIMESYNC." + group.Name + " ENDSYNC" + vbCrLf))
                     Return True
                 Catch ex As Exception
-
+                    Engine.Logger?.Warn($"{ToString()} One time sync of {group.Name} failed", ex)
                 End Try
                 Return False
 
@@ -746,7 +770,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
                 If messages(i) = "" Then
                     Continue For
                 End If
-                If i = 0 Then
+                If sendBackString = "" Then
                     sendBackString = messages(i).ToUpper()
                 Else
                     sendBackString = sendBackString & "," & messages(i).ToUpper()

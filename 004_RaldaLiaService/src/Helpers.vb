@@ -12,6 +12,16 @@ Public Module Helpers
     End Function
 
     ''' <summary>
+    ''' Whether user (any case) is in the "users" collection with pass as its stored password, the
+    ''' check the web login makes of a user's stored password.
+    ''' </summary>
+    Public Function IsStoredUserPassword(db As LiteDB.LiteDatabase, user As String, pass As String) As Boolean
+        Dim name As String = user.ToLower
+        Dim found = db.GetCollection(Of csuser)("users").Find(Function(x) x.Username.ToLower.Equals(name), 0, Integer.MaxValue).FirstOrDefault
+        Return found IsNot Nothing AndAlso PasswordHash.Decode(found.Password) = pass
+    End Function
+
+    ''' <summary>
     ''' The lines of the log file the service is writing now (empty when it logs to no file).
     ''' </summary>
     Public Function GetLogs() As List(Of String)

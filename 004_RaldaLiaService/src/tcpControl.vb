@@ -14,6 +14,8 @@ Public Class tcpControl
     Public whologgedin As Boolean
     Public is_crlf As Boolean
     Private _clientIP As String
+    ' The text after the last CRLF read, which the next read completes.
+    Private pending As String = ""
     Public id As String = System.Guid.NewGuid.ToString
     Public port As Integer
     Public log As ILog
@@ -28,8 +30,11 @@ Public Class tcpControl
         Me.log = log
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        ' Both shared lists are changed and read under a lock on AllConnectedClientList.
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         whoConnected = _clientIP
         whologgedin = False
 
@@ -62,16 +67,18 @@ Public Class tcpControl
                 If (bytesRead < 1) Then
                     'The client has disconnected from the server
                     _client.Close()
-                    AllConnectedClients.Remove(_clientIP)
                     whoDisconnected = _clientIP
 
-                    'search the list for this client
-                    For i As Integer = 0 To AllConnectedClientList.Count - 1
-                        If AllConnectedClientList(i)._clientIP = _clientIP Then
-                            AllConnectedClientList.RemoveAt(i)
-                            Exit For
-                        End If
-                    Next
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(_clientIP)
+                        'search the list for this client
+                        For i As Integer = 0 To AllConnectedClientList.Count - 1
+                            If AllConnectedClientList(i)._clientIP = _clientIP Then
+                                AllConnectedClientList.RemoveAt(i)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
                     _clientIP = Nothing
                     RaiseEvent whodiscon(whoDisconnected)
 
@@ -88,8 +95,10 @@ Public Class tcpControl
                     'this is where you would process the messages being sent
                     log.Info("[TCP CONTROL RX]:" & Encoding.UTF8.GetString(data, 0, bytesRead))
 
-                    Dim messageReceivedArr = Split(System.Text.Encoding.UTF8.GetString(data, 0, bytesRead), vbCrLf)
-                    For Each messageReceived1 In messageReceivedArr
+                    Dim messageReceivedArr = Split(pending & System.Text.Encoding.UTF8.GetString(data, 0, bytesRead), vbCrLf)
+                    ' A command split over two reads waits for its CRLF.
+                    pending = messageReceivedArr.Last
+                    For Each messageReceived1 In messageReceivedArr.Take(messageReceivedArr.Length - 1)
 
                         messageReceived1 = messageReceived1.Replace(vbCr, "").Replace(vbLf, "")
                         If messageReceived1 <> "" Then
@@ -115,7 +124,15 @@ Public Class tcpControl
                 End SyncLock
             End If
         Catch ex As Exception
-
+            ' A failed read (a reset link) ends the client as a close does.
+            SyncLock AllConnectedClientList
+                If AllConnectedClientList.Contains(Me) Then
+                    log.Info("[TCP CONTROL] Connection lost - " & whoConnected & " - " & ex.Message)
+                    stop_server()
+                    whoDisconnected = whoConnected
+                    RaiseEvent whodiscon(whoDisconnected)
+                End If
+            End SyncLock
         End Try
     End Sub
 
@@ -139,80 +156,87 @@ Public Class tcpControl
         End Try
     End Sub
     Public Sub purgeConnected4010Client()
-        For i As Integer = 0 To AllConnectedClientList.Count - 1
-            Dim _client As tcpControl = AllConnectedClientList(i)
-            Try
-                _client._client.Close()
-                AllConnectedClients.Remove(_client._clientIP)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(whoDisconnected)
-            Catch ex As Exception
+        SyncLock AllConnectedClientList
+            For i As Integer = 0 To AllConnectedClientList.Count - 1
+                Dim _client As tcpControl = AllConnectedClientList(i)
+                Try
+                    _client._client.Close()
+                    AllConnectedClients.Remove(_client._clientIP)
+                    whoDisconnected = _client._clientIP
+                    RaiseEvent whodiscon(whoDisconnected)
+                Catch ex As Exception
 
-            End Try
+                End Try
 
-        Next
+            Next
+            AllConnectedClientList.Clear()
+        End SyncLock
 
     End Sub
     Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
-        For i As Integer = 0 To AllConnectedClientList.Count - 1
-            Dim _client As tcpControl = AllConnectedClientList(i)
+        SyncLock AllConnectedClientList
+            For i As Integer = 0 To AllConnectedClientList.Count - 1
+                Dim _client As tcpControl = AllConnectedClientList(i)
 
-            If _client.whoConnected = ip & ":" & port Then
-                _client._client.Close()
-                AllConnectedClients.Remove(ip & ":" & port)
-                AllConnectedClientList.RemoveAt(i)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(whoDisconnected)
-                Exit For
-            End If
+                If _client.whoConnected = ip & ":" & port Then
+                    _client._client.Close()
+                    AllConnectedClients.Remove(ip & ":" & port)
+                    AllConnectedClientList.RemoveAt(i)
+                    whoDisconnected = _client.whoConnected
+                    RaiseEvent whodiscon(whoDisconnected)
+                    Exit For
+                End If
 
 
-        Next
+            Next
+        End SyncLock
 
     End Sub
     Public Shared Sub broadcastmessage(ByVal msg As String, Optional ByVal subclass As String = "")
-        For i As Integer = 0 To AllConnectedClientList.Count - 1
-            Try
-                Dim _client As tcpControl = AllConnectedClientList(i)
-                Dim _tcpClient As TcpClient
-                If Not subclass = "" And Not _client.GetType.GetProperty(subclass) Is Nothing Then
+        SyncLock AllConnectedClientList
+            For i As Integer = 0 To AllConnectedClientList.Count - 1
+                Try
+                    Dim _client As tcpControl = AllConnectedClientList(i)
+                    Dim _tcpClient As TcpClient
+                    If Not subclass = "" And Not _client.GetType.GetProperty(subclass) Is Nothing Then
 
 
-                    If _client.GetType.GetProperty(subclass).GetValue(_client) Then
+                        If _client.GetType.GetProperty(subclass).GetValue(_client) Then
+                            _tcpClient = _client._client
+                            Dim ar As Object = Nothing
+                            Dim tmp = msg.Replace("SUB ENCODER_", "")
+                            tmp = Left(tmp, 1)
+                            If ar?.contains(tmp) Then
+
+                                Dim networkStream As NetworkStream = _tcpClient.GetStream()
+                                Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(msg)
+
+                                _client.log.Info("[TCP CONTROL TX] - " & _client._client.Client.RemoteEndPoint.ToString & " - " & Encoding.UTF8.GetString(sendBytes, 0, sendBytes.Length))
+
+                                networkStream.Write(sendBytes, 0, sendBytes.Length)
+                                networkStream.Flush()
+
+                            End If
+                        End If
+
+                    Else
                         _tcpClient = _client._client
-                        Dim ar As Object = Nothing
-                        Dim tmp = msg.Replace("SUB ENCODER_", "")
-                        tmp = Left(tmp, 1)
-                        If ar?.contains(tmp) Then
+                        If _tcpClient.Connected Then
 
                             Dim networkStream As NetworkStream = _tcpClient.GetStream()
                             Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(msg)
-
-                            _client.log.Info("[TCP CONTROL TX] - " & _client._client.Client.RemoteEndPoint.ToString & " - " & Encoding.UTF8.GetString(sendBytes, 0, sendBytes.Length))
-
                             networkStream.Write(sendBytes, 0, sendBytes.Length)
                             networkStream.Flush()
-
                         End If
                     End If
 
-                Else
-                    _tcpClient = _client._client
-                    If _tcpClient.Connected Then
+                Catch ex As Exception
 
-                        Dim networkStream As NetworkStream = _tcpClient.GetStream()
-                        Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(msg)
-                        networkStream.Write(sendBytes, 0, sendBytes.Length)
-                        networkStream.Flush()
-                    End If
-                End If
-
-            Catch ex As Exception
-
-            End Try
+                End Try
 
 
-        Next
+            Next
+        End SyncLock
 
     End Sub
     Public Shared wait_aSec As String = ""
@@ -229,12 +253,12 @@ Public Class tcpControl
 
 
                 If strArray(0) = "LOGIN" Then
-                    Me.whologgedin = True
-                    SendMessage("USER LOGGED IN" & vbCrLf)
-                    If strArray.Count > 1 Then
-                        If strArray(1) = "user" Then
-                            Me.whologgedin = True
-                        End If
+                    ' LOGIN <user> <password>: a user of the service's database, with its stored password.
+                    If strArray.Count > 2 AndAlso Helpers.IsStoredUserPassword(dmorph.db, strArray(1), strArray(2)) Then
+                        Me.whologgedin = True
+                        SendMessage("USER LOGGED IN" & vbCrLf)
+                    Else
+                        SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
                     End If
 
 
@@ -310,7 +334,10 @@ Public Class tcpControl
     End Sub
     Public Sub stop_server()
         _client.Close()
-        AllConnectedClients.Remove(_clientIP)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Remove(_clientIP)
+            AllConnectedClientList.Remove(Me)
+        End SyncLock
 
     End Sub
     Private Function process_del_messages(ByVal str As String) As Boolean
@@ -480,7 +507,7 @@ Public Class tcpControl
             For i As Integer = 0 To new_str.Count - 1
 
                 If Not newstatus(i) = "" Then
-                    If i = 0 Then
+                    If statusData = "" Then
                         statusData = newstatus(i).ToUpper
                     Else
 

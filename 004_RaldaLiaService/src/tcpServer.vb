@@ -38,7 +38,8 @@ Public Class tcpServer
         ' start time.
         log = log4net.LogManager.GetLogger("TCPControlAppender" & id)
 
-        log4net.Config.BasicConfigurator.Configure()
+        ' The console appender goes on the root logger once, not once per server.
+        If Not log4net.LogManager.GetRepository().Configured Then log4net.Config.BasicConfigurator.Configure()
 
         Logger4net.SetLevel("TCPControlAppender" & id, "INFO")
         Dim TCPControlAppender = Logger4net.CreateFileAppender("TCPControlAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcpcontrol\tcpcontrolserver_" & port & "_" & DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") & ".log")
@@ -62,16 +63,21 @@ Public Class tcpServer
     End Sub
 
     Sub Listen()
+        ' This loop's own listener: ClearPort and StopListening replace the field before they stop
+        ' it, so this loop then ends as an intended stop, not a failure.
+        Dim current As TcpListener = listener
 
         Try
 
             listenbool = True
-            listener.Start()
+            current.Start()
 
         Catch ex As Exception
 
             log.Error("[TCP CONTROL] Listener Start Port Failure - " & ex.ToString)
             RaiseEvent RaiseFailure(port)
+            ' Nothing to accept on: the loop below is skipped.
+            listenbool = False
 
         End Try
 
@@ -82,7 +88,7 @@ Public Class tcpServer
             While (listenbool)
 
                 'wait for connections, once connection is made create new connection with the socket
-                Dim tcpControlConn As New tcpControl(listener.AcceptTcpClient, port, log, dmorph)
+                Dim tcpControlConn As New tcpControl(current.AcceptTcpClient, port, log, dmorph)
                 AddHandler tcpControlConn.WebsocketSend, Sub(ByVal str As String)
                                                              RaiseEvent WebsocketSend(str)
                                                          End Sub
@@ -92,25 +98,27 @@ Public Class tcpServer
 
         Catch ex As Exception
 
-            log.Error("[TCP CONTROL] Port Failure - " & ex.ToString)
-            RaiseEvent RaiseFailure(port)
+            If listener Is current Then
+                log.Error("[TCP CONTROL] Port Failure - " & ex.ToString)
+                RaiseEvent RaiseFailure(port)
+            End If
 
         End Try
 
-        ' Raised whenever Listen returns, whether after an error or a cleared flag.
-        RaiseEvent RestartService()
+        ' Raised when Listen returns after an error or a cleared flag, not after a port change or stop.
+        If listener Is current Then RaiseEvent RestartService()
 
     End Sub
 
     Sub ClearPort()
         Try
 
-            ' Clear the flag first so the Listen loop ends. Stop makes a blocked AcceptTcpClient
-            ' throw, so that thread logs a port failure and raises RaiseFailure and
-            ' RestartService.
-            listenbool = False
-            listener.Stop()
+            ' Take the listener away, then clear the flag so the Listen loop ends. Stop makes a
+            ' blocked AcceptTcpClient throw; its listener taken away, that thread ends quietly.
+            Dim old As TcpListener = listener
             listener = Nothing
+            listenbool = False
+            old.Stop()
             ' RestartServer calls Listen, so this call blocks until the new listener stops.
             RestartServer()
 
@@ -142,10 +150,11 @@ Public Class tcpServer
 
         If (listener IsNot Nothing) Then
 
-            listener.Stop()
-            listener.Stop()
-            listener.Server.Close()
+            Dim old As TcpListener = listener
             listener = Nothing
+            old.Stop()
+            old.Stop()
+            old.Server.Close()
 
         End If
 

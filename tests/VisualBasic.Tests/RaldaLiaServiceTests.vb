@@ -43,9 +43,16 @@ Public Class RaldaLiaServiceTests
     Private Function StartControl(svc As RaldaLia) As Func(Of String, String)
         svc.ControlProtocol = New ControlProtocol(svc) With {.BindAddress = IPAddress.Loopback, .Port = FreePort()}
         svc.ControlProtocol.Connect()
-        Dim client As New TcpClient("127.0.0.1", svc.ControlProtocol.Port) With {.ReceiveTimeout = 5000}
-        disposables.Add(client)
         disposables.Add(New DisposeAction(AddressOf svc.ControlProtocol.Disconnect))
+        Return ControlClient(svc.ControlProtocol.Port)
+    End Function
+
+    ''' <summary>A client of the control port, from local when given, and its ask.</summary>
+    Private Function ControlClient(port As Integer, Optional local As IPEndPoint = Nothing) As Func(Of String, String)
+        Dim client = If(local Is Nothing, New TcpClient(), New TcpClient(local))
+        client.ReceiveTimeout = 5000
+        client.Connect("127.0.0.1", port)
+        disposables.Add(client)
         Dim reader As New StreamReader(client.GetStream())
         ' Sends a command (unless Nothing) and returns the next line; "" sends nothing back.
         Return Function(cmd As String)
@@ -59,6 +66,9 @@ Public Class RaldaLiaServiceTests
 
     Private Function ControlService() As RaldaLia
         Dim svc = NewService()
+        svc.db = New LiteDB.LiteDatabase(New MemoryStream())
+        disposables.Add(svc.db)
+        svc.db.GetCollection(Of csuser)("users").Insert(New csuser With {.Username = "admin", .Password = PasswordHash.Encode("s3cret")})
         svc.luaEngine.AddReceiver(New PathfinderCoreDataChannel With {.Id = 5, .PriorityLevel = 1})
         svc.luaEngine.AddReceiver(New PathfinderCoreDataChannel With {.Id = 6, .PriorityLevel = 2})
         svc.PFCoreSyncGroups.Add(New PathfinderSyncGroup With {.Name = "G1", .PathfinderCoreClients = New List(Of Short) From {5, 6}})
@@ -69,7 +79,7 @@ Public Class RaldaLiaServiceTests
     Public Sub J30_ControlProtocolOverTcp()
         Dim svc = ControlService()
         Dim ask = StartControl(svc)
-        Assert.Equal("USER LOGGED IN", ask("LOGIN"))
+        Assert.Equal("USER LOGGED IN", ask("LOGIN Admin s3cret"))
         Dim status = ask("GET SERVERSTATUS,VERSION,SERVERCONTROLMODE,ALTSERVERCONNECTIONSTATUS")
         Assert.Matches("^STATUS SERVERSTATUS=3,VERSION=[0-9.]+,SERVERCONTROLMODE=MANUAL,ALTSERVERCONNECTIONSTATUS=DISCONNECTED$", status)
         ' A SET answers nothing; the GET after it shows its effect.
@@ -95,7 +105,11 @@ Public Class RaldaLiaServiceTests
         Dim ask = StartControl(svc)
         Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("SUB SYNCGROUP.G1"))
         Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("UNSUB SYNCGROUP.G1"))
-        ask("LOGIN")
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("SET SERVERSTATUS=1"))
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ask("LOGIN admin wrong"))
+        ask("LOGIN admin s3cret")
+        ' Each client logs in for itself.
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN", ControlClient(svc.ControlProtocol.Port)("SUB SYNCGROUP.G1"))
         Assert.Equal("ERROR IN COMMAND2", ask("GET NOTHING"))
         Assert.Equal("ERROR IN COMMAND5", ask("SET NOTHING=1"))
         Assert.Equal("ERROR IN COMMAND1", ask("SUB SYNCGROUP.NOGROUP"))
@@ -107,6 +121,27 @@ Public Class RaldaLiaServiceTests
         ' Ports and addresses are checked before they are taken.
         Assert.Throws(Of ArgumentException)(Sub() svc.ControlProtocol.Port = 0)
         Assert.Throws(Of ArgumentException)(Sub() svc.ControlProtocol.BindAddress = IPAddress.None)
+    End Sub
+
+    <Fact>
+    Public Sub ControlProtocol_AnswersEachClientItsWholeCommands()
+        Dim svc = ControlService()
+        Dim ask = StartControl(svc)
+        ' A command split over two reads is taken whole.
+        Using split As New TcpClient("127.0.0.1", svc.ControlProtocol.Port) With {.ReceiveTimeout = 5000}
+            split.GetStream().Write(Text.Encoding.ASCII.GetBytes("GET SERVER"), 0, 10)
+            Thread.Sleep(300)
+            split.GetStream().Write(Text.Encoding.ASCII.GetBytes("STATUS" & vbCrLf), 0, 8)
+            Assert.Equal("STATUS SERVERSTATUS=3", New StreamReader(split.GetStream()).ReadLine())
+        End Using
+        ' Of two clients with one port number, the one that asked gets the reply.
+        Dim port = FreePort()
+        ControlClient(svc.ControlProtocol.Port, New IPEndPoint(IPAddress.Loopback, port))
+        Assert.Equal("STATUS SERVERSTATUS=3", ControlClient(svc.ControlProtocol.Port, New IPEndPoint(IPAddress.Parse("127.0.0.2"), port))("GET SERVERSTATUS"))
+        ' A new port closes the old port's clients.
+        svc.ControlProtocol.Port = FreePort()
+        Assert.Null(ask(Nothing))
+        Assert.Equal("STATUS SERVERSTATUS=3", ControlClient(svc.ControlProtocol.Port)("GET SERVERSTATUS"))
     End Sub
 
 #End Region
@@ -188,6 +223,10 @@ Public Class RaldaLiaServiceTests
         Finally
             IO.File.WriteAllText(file, shipped)
         End Try
+        ' With no web server, the stored web settings are kept.
+        Dim noWeb = SettingsService()
+        noWeb.http = Nothing
+        Assert.Equal("False", SaveOn(noWeb, Function(s) s).SelectSingleNode("/configuration/globalSettings/webApiLogging").InnerText)
     End Sub
 
 #End Region
