@@ -167,37 +167,39 @@ Partial Public Class Http
     Function AuthenticateUser(ByVal path As String, ByVal user As String, ByVal pass As String) As String
 
         Dim domain As String = GetFQDN(path)
-        Dim adsEntry = New DirectoryEntry("LDAP://" & domain, user, pass, AuthenticationTypes.Secure)
+        Using adsEntry = New DirectoryEntry("LDAP://" & domain, user, pass, AuthenticationTypes.Secure)
 
-        Try
-            Dim search = New DirectorySearcher(adsEntry)
-            Dim result = search.FindOne()
-            Return ""
-        Catch ex As Exception
-            ' Failed to authenticate. Most likely it is caused by unknown user id or bad password.
-            Return ex.Message.ToString()
-        End Try
+            Try
+                Using search = New DirectorySearcher(adsEntry)
+                    Dim result = search.FindOne()
+                End Using
+                Return ""
+            Catch ex As Exception
+                ' Failed to authenticate. Most likely it is caused by unknown user id or bad password.
+                Return ex.Message.ToString()
+            End Try
+        End Using
 
     End Function
 
     Public Function GetFQDN(ByVal dm As String) As String
         Dim wmiQuery As String = "SELECT ServiceName,DNSDomainSuffixSearchOrder FROM Win32_NetworkAdapterConfiguration"
-        Dim sear As ManagementObjectSearcher = New ManagementObjectSearcher(wmiQuery)
-        Dim results As ManagementObjectCollection = sear.Get()
-        For Each result As ManagementObject In results
-            If result.Properties("DNSDomainSuffixSearchOrder") IsNot Nothing Then
-                Dim response As PropertyData = result.Properties("DNSDomainSuffixSearchOrder")
-                If (Not (response.Value) Is Nothing) Then
-                    Console.WriteLine(result("ServiceName"))
-                    Dim data = TryCast(response.Value, String())
-                    For Each suffix As String In data
-                        If suffix.Contains(dm) Then
-                            Return suffix
-                        End If
-                    Next
+        Using sear As ManagementObjectSearcher = New ManagementObjectSearcher(wmiQuery), results As ManagementObjectCollection = sear.Get()
+            For Each result As ManagementObject In results
+                If result.Properties("DNSDomainSuffixSearchOrder") IsNot Nothing Then
+                    Dim response As PropertyData = result.Properties("DNSDomainSuffixSearchOrder")
+                    If (Not (response.Value) Is Nothing) Then
+                        Console.WriteLine(result("ServiceName"))
+                        Dim data = TryCast(response.Value, String())
+                        For Each suffix As String In data
+                            If suffix.Contains(dm) Then
+                                Return suffix
+                            End If
+                        Next
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End Using
         Return ""
     End Function
 
@@ -278,7 +280,7 @@ Partial Public Class Http
 
             Return resAssembly.GetManifestResourceStream("velranexWebserverResources.www" & file)
         Catch ex As Exception
-
+            log4net.LogManager.GetLogger(GetType(Http)).Error("Web resources - " & ex.Message)
         End Try
         Return Nothing
     End Function

@@ -138,7 +138,7 @@ Partial Public Class Http
             json.Add(New JObject(New JProperty("pfDebounceInterval", RaldaLia.pfdebounceinterval)))
             json.Add(New JObject(New JProperty("pfSyncLoggingLevel", RaldaLia.GlobalLoggingLevel)))
             json.Add(New JObject(New JProperty("ControlProtocol", GetJSONObjectParseErrors(RaldaLia.ControlProtocol))))
-            json.Add(New JObject(New JProperty("csControl", "{""port"":""" & RaldaLia.ControlProtocol.Port & """, ""loggingEnabled"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & RaldaLia.ControlProtocol.clients.Count & "}")))
+            json.Add(New JObject(New JProperty("csControl", "{""port"":""" & RaldaLia.ControlProtocol.Port & """, ""loggingEnabled"":""" & RaldaLia.ControlProtocol.LoggingEnabled & """,""connectedclients"":" & RaldaLia.ControlProtocol.clients.Count & "}")))
             json.Add(New JObject(New JProperty("cssTheme", cssTheme)))
             json.Add(New JObject(New JProperty("webuiMode", webuiMode)))
             json.Add(New JObject(New JProperty("CPU", BuildCpuStatusJson())))

@@ -96,7 +96,7 @@ Partial Public Class Http
         ))
 
         ' Total Control Protocol clients
-        Dim controlProtocolClients = RaldaLia.ControlProtocol.ConnectedClients.Length
+        Dim controlProtocolClients = If(RaldaLia.ControlProtocol?.ConnectedClients.Length, 0)
         summary.Add(New JObject(
          New JProperty("Type", "DM Control Protocol"),
          New JProperty("Total", controlProtocolClients),
@@ -220,9 +220,9 @@ Partial Public Class Http
 
     End Function
     Public Sub SendOptionsHeader(sw As StreamWriter)
-        sw.WriteLine(" Http/ 1.1 204 No Content")
-        sw.WriteLine("Allow:  OPTIONS, GET, DELETE, POST")
-        sw.WriteLine("x-ec - custom -error: 1")
+        sw.WriteLine("HTTP/1.1 204 No Content")
+        sw.WriteLine("Allow: OPTIONS, GET, DELETE, POST")
+        sw.WriteLine("x-ec-custom-error: 1")
         sw.WriteLine()
     End Sub
 

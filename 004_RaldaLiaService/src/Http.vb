@@ -56,7 +56,8 @@ Partial Public Class Http
 
     Private Sub BroadcastCpuData(sender As Object, e As System.Timers.ElapsedEventArgs)
         Dim jsonData As String = BuildCpuStatusJson()
-        httpsv.WebSocketServices("/").Sessions.Broadcast(jsonData)
+        ' A tick may come after the web sockets were removed or the server stopped.
+        If httpsv.IsListening AndAlso httpsv.WebSocketServices("/") IsNot Nothing Then httpsv.WebSocketServices("/").Sessions.Broadcast(jsonData)
     End Sub
 
     Public Shared Function BuildCpuStatusJson() As String
@@ -66,7 +67,10 @@ Partial Public Class Http
             ' 8,589,934,592 bytes gives "8388.6 MB".
             Dim conversion As Double = 0.9765625
 
-            Dim availableMemory = New PerformanceCounter("Process", "Working Set - Private", cp.ProcessName).RawValue
+            Dim availableMemory As Long
+            Using counter As New PerformanceCounter("Process", "Working Set - Private", cp.ProcessName)
+                availableMemory = counter.RawValue
+            End Using
             ' GetUsage returns an anonymous type as Object, so CPU, RAM and TOTAL below are bound
             ' at run time.
             Dim cpuPerc As Object = GetUsage("RaldaLiaService")
@@ -113,24 +117,25 @@ Partial Public Class Http
             End If
         Next
 
-        Dim cpu As New System.Diagnostics.PerformanceCounter("Process", "% Processor Time", name, True)
-        Dim cpuTotal As New System.Diagnostics.PerformanceCounter("Processor", "% Processor Time", "_Total")
-        Dim ram As New System.Diagnostics.PerformanceCounter("Process", "Private Bytes", name, True)
+        Using cpu As New System.Diagnostics.PerformanceCounter("Process", "% Processor Time", name, True),
+              cpuTotal As New System.Diagnostics.PerformanceCounter("Processor", "% Processor Time", "_Total"),
+              ram As New System.Diagnostics.PerformanceCounter("Process", "Private Bytes", name, True)
 
-        ' A performance counter's first NextValue returns 0, so each counter is read once here,
-        ' left to sample for 500 ms, and read again. Every call therefore blocks for at least half
-        ' a second.
-        cpu.NextValue()
-        ram.NextValue()
-        cpuTotal.NextValue()
+            ' A performance counter's first NextValue returns 0, so each counter is read once here,
+            ' left to sample for 500 ms, and read again. Every call therefore blocks for at least half
+            ' a second.
+            cpu.NextValue()
+            ram.NextValue()
+            cpuTotal.NextValue()
 
-        System.Threading.Thread.Sleep(500) ' Increase the sampling period
+            System.Threading.Thread.Sleep(500) ' Increase the sampling period
 
-        Return New With {
-            .CPU = Math.Round(cpu.NextValue() / Environment.ProcessorCount, 2),
-            .RAM = Math.Round(ram.NextValue() / 1024 / 1024, 2),
-            .TOTAL = cpuTotal.NextValue()
-        }
+            Return New With {
+                .CPU = Math.Round(cpu.NextValue() / Environment.ProcessorCount, 2),
+                .RAM = Math.Round(ram.NextValue() / 1024 / 1024, 2),
+                .TOTAL = cpuTotal.NextValue()
+            }
+        End Using
     End Function
 
     Public Sub BroadcastMeterMessage(ByVal message As Byte())
@@ -194,7 +199,7 @@ Partial Public Class Http
                     ' adGroup value instead.
                     user = getUserFromCookie(cookie.adGroup)
                     header.user = user
-                    header.isAdmin = user.isAdmin
+                    If user IsNot Nothing Then header.isAdmin = user.isAdmin
                 End If
                 Dim userCookie As New CookieUser
                 userCookie.cookie = cookie
@@ -329,7 +334,7 @@ Partial Public Class Http
     Public Function SetCookie(ByVal id As String, ByVal value As String, Optional ByVal expiry As DateTime = Nothing) As String
         Dim str As String = ""
         ' Returns a complete header line, CRLF included, for adding to a raw header block.
-        str &= "Set-Cookie: " & id & "=" & value & "; " & vbCrLf
+        str &= "Set-Cookie: " & id & "=" & value & "; " & If(expiry = Nothing, "", "expires=" & expiry.ToUniversalTime.ToString("R") & "; ") & vbCrLf
         Return str
     End Function
 
@@ -438,11 +443,12 @@ Partial Public Class Http
     Public Function expireSessionfromUsername(ByVal id As String)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
-        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
-        ' Deletes only the first matching cookie record. Further sessions for the same username
-        ' remain.
-        If items IsNot Nothing And items.Count > 0 Then col.Delete(items(0).Id) : Return True
-        Return False
+        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647).ToList
+        ' Deletes every session of the username.
+        For Each item In items
+            col.Delete(item.Id)
+        Next
+        Return items.Count > 0
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
@@ -450,11 +456,12 @@ Partial Public Class Http
         logger.Info("Expiring Sessions due to user upate - " & id)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
-        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
-        ' Deletes only the first matching cookie record for this user and returns True. It returns
-        ' False when there is none.
-        If items IsNot Nothing And items.Count > 0 Then col.Delete(items(0).Id) : Return True
-        Return False
+        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647).ToList
+        ' Deletes every session of this user and returns True. It returns False when there is none.
+        For Each item In items
+            col.Delete(item.Id)
+        Next
+        Return items.Count > 0
     End Function
 
 

@@ -117,9 +117,9 @@ Partial Public Class RaldaLia
             xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("pfSyncLoggingLevel", Me.GlobalLoggingLevel, xml))
         End If
         If Not xml.SelectSingleNode("/configuration/globalSettings/tcpControlLogging") Is Nothing Then
-            xml.SelectSingleNode("/configuration/globalSettings/tcpControlLogging").InnerText = Me.ControlProtocol.LoggingEnabled
+            If ControlProtocol IsNot Nothing Then xml.SelectSingleNode("/configuration/globalSettings/tcpControlLogging").InnerText = Me.ControlProtocol.LoggingEnabled
         Else
-            xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("tcpControlLogging", Me.ControlProtocol.LoggingEnabled, xml))
+            xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("tcpControlLogging", ControlProtocol IsNot Nothing AndAlso Me.ControlProtocol.LoggingEnabled, xml))
         End If
         If Not xml.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
             xml.SelectSingleNode("/configuration/globalSettings/webPort").InnerText = Me.WebPort
@@ -127,9 +127,9 @@ Partial Public Class RaldaLia
             xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webPort", Me.WebPort, xml))
         End If
         If Not xml.SelectSingleNode("/configuration/globalSettings/webApiLogging") Is Nothing Then
-            xml.SelectSingleNode("/configuration/globalSettings/webApiLogging").InnerText = Me.http.LoggingEnabled
+            If http IsNot Nothing Then xml.SelectSingleNode("/configuration/globalSettings/webApiLogging").InnerText = Me.http.LoggingEnabled
         Else
-            xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webApiLogging", Me.http.LoggingEnabled, xml))
+            xml.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webApiLogging", http IsNot Nothing AndAlso Me.http.LoggingEnabled, xml))
         End If
         If Not xml.SelectSingleNode("/configuration/globalSettings/useEmberPlus") Is Nothing Then
             xml.SelectSingleNode("/configuration/globalSettings/useEmberPlus").InnerText = Me.useEmberPlus
@@ -427,9 +427,7 @@ Partial Public Class RaldaLia
             pfnode2.AppendChild(CreateSetting("Address", TryCast(pfx.Item(i), PathfinderCoreDataChannel).IPAddress.ToString, xml))
             pfnode2.AppendChild(CreateSetting("InitMsg", TryCast(pfx.Item(i), PathfinderCoreDataChannel).InitMsg.Replace(vbCr, "\r").Replace(vbCrLf, "\n").Replace(vbTab, "\t"), xml))
             pfnode2.AppendChild(CreateSetting("KeepAliveEnabled", TryCast(pfx.Item(i), PathfinderCoreDataChannel).KeepAliveEnabled, xml))
-            ' Only CRLF pairs are converted here. A lone CR or a tab in KeepAliveMsg is written as
-            ' it is.
-            pfnode2.AppendChild(CreateSetting("KeepAliveMsg", TryCast(pfx.Item(i), PathfinderCoreDataChannel).KeepAliveMsg.Replace(vbCrLf, "\n"), xml))
+            pfnode2.AppendChild(CreateSetting("KeepAliveMsg", TryCast(pfx.Item(i), PathfinderCoreDataChannel).KeepAliveMsg.Replace(vbCr, "\r").Replace(vbCrLf, "\n").Replace(vbTab, "\t"), xml))
             pfnode2.AppendChild(CreateSetting("KeepAliveInterval", TryCast(pfx.Item(i), PathfinderCoreDataChannel).KeepAliveInterval, xml))
             pfnode2.AppendChild(CreateSetting("PriorityLevel", TryCast(pfx.Item(i), PathfinderCoreDataChannel).PriorityLevel, xml))
             pfnode2.AppendChild(CreateSetting("Username", TryCast(pfx.Item(i), PathfinderCoreDataChannel).Username, xml))

@@ -64,7 +64,7 @@ Public Class pfcoresocket
 
             End If
         Catch ex As Exception
-
+            RaldaLia.logger.Error("pfCore websocket " & command & " - " & ex.Message)
         End Try
     End Sub
 

@@ -144,6 +144,13 @@ Public Class ServiceWebTests
         Dim again = Login()
         Assert.Contains("frmLogin", Fetch("/", session:=ok.Session).Body)
         Assert.Contains(index, Fetch("/", session:=again).Body)
+        ' Expiring the user's sessions ends every one of them.
+        svc.http.expireSessionfromUser("admin")
+        Assert.Contains("frmLogin", Fetch("/", session:=again).Body)
+        ' A session whose user is gone still opens the index page, as no admin.
+        Dim orphan = Login()
+        svc.db.GetCollection(Of csuser)("users").DeleteMany(Function(u) True)
+        Assert.Contains(index, Fetch("/", session:=orphan).Body)
     End Sub
 
     <Fact>
@@ -158,6 +165,12 @@ Public Class ServiceWebTests
         ' With a session, a page that is not in the resources is not found.
         Dim missing = Fetch("/none.js", session:=Login())
         Assert.Equal(404, missing.Status)
+        ' The answer to a preflight request.
+        Dim options As New MemoryStream()
+        Using w As New StreamWriter(options) With {.NewLine = vbCrLf}
+            svc.http.SendOptionsHeader(w)
+        End Using
+        Assert.StartsWith("HTTP/1.1 204 No Content" & vbCrLf & "Allow: OPTIONS, GET, DELETE, POST" & vbCrLf & "x-ec-custom-error: 1", Text.Encoding.UTF8.GetString(options.ToArray()))
     End Sub
 
     <Fact>
