@@ -148,6 +148,7 @@ namespace LuaEngine
             foreach (var rx in dataChannelReceives.Values)
                 rx?.Disconnect();
 
+            lock (activeTimers)
             foreach (var timer in activeTimers.Values)
                 timer?.Dispose();
 
@@ -363,7 +364,8 @@ namespace LuaEngine
         /// <summary>
         /// Calls the named Lua function with data, id, returndata and 1, and only when the engine
         /// is enabled. An integer or string first result replaces the "{luaResult}" placeholder in
-        /// callbackvalue and is appended to displayvalue. A table result changes neither.
+        /// callbackvalue and is appended to displayvalue. A table result, no result, nil or a
+        /// missing function changes neither.
         /// </summary>
         public void ProcessRuleLuaFunction(string script, byte[] data, int id, object returndata, ref List<string> displayvalue, ref string callbackvalue)
         {
@@ -371,9 +373,12 @@ namespace LuaEngine
             { 
                 lock (state)
                 {
-                    using (LuaFunction ruleCustomFunction = state.GetFunction(script))
+                    // null when no function has that name (GetFunction would wrap the nil)
+                    using (LuaFunction ruleCustomFunction = state[script] as LuaFunction)
                     {
-                        var luaResult = ruleCustomFunction.Call(data, id, returndata, 1);
+                        var luaResult = ruleCustomFunction?.Call(data, id, returndata, 1);
+                        if (luaResult?.FirstOrDefault() == null)
+                            return;
                         if (luaResult[0].GetType() == typeof(LuaTable))
                         {
                             foreach (var match in Regex.Matches(callbackvalue, @"\{luaResult.*?\}"))
@@ -415,7 +420,7 @@ namespace LuaEngine
             lock (state)
             {
                 DataReceivedLogEvent?.Invoke(sender, new LiveLogEventArgs()
-                    { DataReceivedString = Encoding.UTF8.GetString(e.Data), 
+                    { DataReceivedString = Encoding.UTF8.GetString(e.Data, 0, e.Length), 
                         DataChannelId= ((IDataChannelReceive)sender).Id,
                         DataChannelName = ((IDataChannelReceive)sender).Name,
                         Source= e.Source });
@@ -841,10 +846,12 @@ namespace LuaEngine
         /// </summary>
         public void SetMetadataTable(int Id, LuaTable table, string identifier = null)
         {
-            // cancel previous call if ID specified
+            // cancel previous call if ID specified; a timer's call waits for the Lua state like a script
+            lock (state)
             using (table)     {
                 if (identifier != null)
                 {
+                    lock (activeTimers)
                     if (activeTimers.TryGetValue(identifier, out var timer))
                     {
                         activeTimers.Remove(identifier);
@@ -879,18 +886,23 @@ namespace LuaEngine
             // create random identifier is none passed
             identifier = identifier ?? Guid.NewGuid().ToString();
 
-            // Schedule the next invocation of this function
-            Timer timer = new Timer(_ => { SetMetadataTable(Id, table, identifier); }, null, delay, Timeout.Infinite);
+            // Schedule the next invocation of this function (started once stored, however short the delay)
+            Timer timer = new Timer(_ => { SetMetadataTable(Id, table, identifier); }, null, Timeout.Infinite, Timeout.Infinite);
 
             // If an entry for the ID already exists, cancel the existing timer
+            lock (activeTimers)
             if (activeTimers.TryGetValue(identifier, out Timer existingTimer))
             {
                 existingTimer.Dispose();
                 Logger?.Info("Disposing of previously delayed setmetadata with Identifier " + identifier);
             }
 
-            // Store the new timer with its ID in the dictionary
-            activeTimers[identifier] = timer;
+            // Store the new timer with its ID in the dictionary, then start it
+            lock (activeTimers)
+            {
+                activeTimers[identifier] = timer;
+                timer.Change(delay, Timeout.Infinite);
+            }
         }
 
         public void Send(int Id,string Value)
@@ -932,6 +944,7 @@ namespace LuaEngine
 
             if (identifier != null)
             {
+                lock (activeTimers)
                 if (activeTimers.TryGetValue(identifier, out var timer))
                 {
                     activeTimers.Remove(identifier);
@@ -963,18 +976,23 @@ namespace LuaEngine
             // create random identifier is none passed
             identifier = identifier ?? Guid.NewGuid().ToString();
 
-            // Schedule the next invocation of this function
-            Timer timer = new Timer(_ => { SetMetadata(id, Key,Value, identifier); }, null, delay, Timeout.Infinite);
+            // Schedule the next invocation of this function (started once stored, however short the delay)
+            Timer timer = new Timer(_ => { SetMetadata(id, Key,Value, identifier); }, null, Timeout.Infinite, Timeout.Infinite);
 
             // If an entry for the ID already exists, cancel the existing timer
+            lock (activeTimers)
             if (activeTimers.TryGetValue(identifier, out Timer existingTimer))
             {
                 existingTimer.Dispose();
                 Logger?.Info("Disposing of previously delayed setmetadata with Identifier " + identifier);
             }
 
-            // Store the new timer with its ID in the dictionary
-            activeTimers[identifier] = timer;
+            // Store the new timer with its ID in the dictionary, then start it
+            lock (activeTimers)
+            {
+                activeTimers[identifier] = timer;
+                timer.Change(delay, Timeout.Infinite);
+            }
         }
 
         /// <summary>
@@ -985,6 +1003,7 @@ namespace LuaEngine
         public void CancelSetMetadataWithDelay(string identifier)
         {
             // Check if the timer with the specified ID exists
+            lock (activeTimers)
             if (activeTimers.TryGetValue(identifier, out Timer existingTimer))
             {
                 // Remove the timer from the dictionary
