@@ -65,8 +65,9 @@ namespace RetryPattern
             int maxRetries = this.retryStrategy.getMaxRetries();
             TimeSpan waitInterval = this.retryStrategy.getTimeInterval();
 
-            // Ends only on success or when the attempt count equals maxRetries; a maxRetries of
-            // zero or less never matches, so failures repeat without end.
+            // Ends only on success or when the attempt count equals maxRetries, when the last
+            // failure is thrown on; a maxRetries of zero or less never matches, so failures repeat
+            // without end.
             while (true)
             {
                 try
@@ -79,7 +80,7 @@ namespace RetryPattern
                 {
                     if (retries == maxRetries)
                     {
-                        break;
+                        throw;
                     }
                     else
                     {
