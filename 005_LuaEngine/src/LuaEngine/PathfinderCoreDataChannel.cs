@@ -56,7 +56,7 @@ namespace LuaEngine
 
         public bool AlertingEnabled;
         [JsonIgnore]
-        public Queue MessageQueue = new Queue();
+        public Queue MessageQueue = Queue.Synchronized(new Queue());
         private Dictionary<string,PathfinderProperty> Propertys { get; set; } = new Dictionary<string,PathfinderProperty>();
 
         private System.Timers.Timer ServicesLoadedTimer;
@@ -149,13 +149,18 @@ namespace LuaEngine
         }
         
         /// <summary>
-        /// Any loss of the link resets login, so the next connect repeats the full login and
-        /// services-loaded sequence.
+        /// Any loss of the link resets login and stops the flag poll and the delay, so the next
+        /// connect repeats the full login and services-loaded sequence.
         /// </summary>
         private void HandleConnectionStatusChanged(object sender, ConnectionStatusChangedEventArgs e)
         {
             if (e.Status == ConnectionStatus.Disconnected)
             {
+                ServicesLoadedTimer?.Dispose();
+                ServicesLoadedTimer = null;
+                _delayTimer?.Dispose();
+                _delayTimer = null;
+                partialLine = "";
                 LoginStatus = PathfinderLoginStatus.none;
             }
             else if (e.Status == ConnectionStatus.Disposed)
@@ -343,11 +348,12 @@ namespace LuaEngine
 			// Get the next TXID (thread-safe)
 			int currentTxId = Interlocked.Increment(ref txCounter);
 
-			// Reset TXID if it reaches the max queue size
+			// Reset TXID if it reaches the max queue size: the ids go on from 1, and only the
+			// last thread past the size resets the counter, so none repeats or is 0
 			if (currentTxId > MaxQueueSize)
 			{
-				Interlocked.Exchange(ref txCounter, 0);
-				currentTxId = txCounter; // Reload new TXID
+				Interlocked.CompareExchange(ref txCounter, currentTxId - MaxQueueSize, currentTxId);
+				currentTxId -= MaxQueueSize; // Reload new TXID
 			}
 			string txidTag = $" $TXID={currentTxId}";
 
@@ -368,9 +374,14 @@ namespace LuaEngine
 			}
 
 			// Convert message to bytes and send
-			byte[] sendBuffer = Encoding.ASCII.GetBytes(message + "\r\n");
+			byte[] sendBuffer = Encoding.UTF8.GetBytes(message + "\r\n");
 			this.Send(sendBuffer, 0, sendBuffer.Length);
 		}
+
+		/// <summary>
+		/// The start of a line whose end has not been received yet.
+		/// </summary>
+		private string partialLine = "";
 
 		/// <summary>
 		/// Returns one empty PFResponseObject per login or indi line. Lines with any other first
@@ -378,14 +389,15 @@ namespace LuaEngine
 		/// </summary>
 		protected override object ParseData(byte[] buffer, int offset, int length)
         {
-            // Convert the received bytes to a string
-            string receivedText = Encoding.ASCII.GetString(buffer, offset, length);
+            // Convert the received bytes to a string, after what is left of the last read
+            string receivedText = partialLine + Encoding.ASCII.GetString(buffer, offset, length);
             // Split the string into lines based on newlines
             List<PFResponseObject> response = new List<PFResponseObject>();
             // CR and LF are both treated as separators, and empty entries are dropped, so CRLF
-            // does not produce blank lines. A line split across two reads is parsed as two partial
-            // lines.
-            string[] lines = receivedText.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries);
+            // does not produce blank lines. A line not yet ended waits for the next read.
+            int end = receivedText.LastIndexOfAny(new[] { '\r', '\n' }) + 1;
+            partialLine = receivedText.Substring(end);
+            string[] lines = receivedText.Substring(0, end).Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries);
             foreach (string line in lines)
             {
 				// Extract and remove $TXID
@@ -408,8 +420,8 @@ namespace LuaEngine
                 switch (messages[0])
                 {
                     case "login":
-                        // A bare "login" line has no messages[1], so this access throws.
-                        switch (messages[1])
+                        // A bare "login" line has no messages[1] and matches no case.
+                        switch (messages.Length > 1 ? messages[1] : "")
                         {
                             case "none":
                                 LoginStatus = PathfinderLoginStatus.none;
@@ -595,6 +607,9 @@ namespace LuaEngine
 
 		private void DelayTimer_Elapsed(object sender, ElapsedEventArgs e)
 		{
+			// A delay stopped or started again since (the link was lost) completes no login.
+			if (sender != _delayTimer)
+				return;
 			if (_delayTimer != null)
 			{
 				_delayTimer.Stop();
@@ -728,7 +743,7 @@ namespace LuaEngine
                 prop = prop.Replace(match.Value, modified);
             }
 
-            Regex neighbor_pattern = new Regex(@"\[[^\.]*\.([\.]*\.)*[^\.]*\]");
+            Regex neighbor_pattern = new Regex(@"\[[^\.]*\.([^\.]*\.)*[^\.]*\]");
             foreach (Match match in neighbor_pattern.Matches(prop))
             {
                 string modified = match.Value.Replace(".", "*");
