@@ -107,8 +107,8 @@ namespace LuaEngine
         public string Name;  // Full path of the syncgroup
         public PathfinderSyncGroup.LoggingLevelEnum LoggingLevel = LoggingLevelEnum.Global;  // syncrooup logging level
         /// <summary>
-        /// The settle timer interval is SettleTimeSecs * 1000 ms, so the default of 60 gives 60000
-        /// ms.
+        /// The settle timer interval is SettleTimeSecs * 1000 ms (at least 1 ms), so the default of
+        /// 60 gives 60000 ms.
         /// </summary>
         public short SettleTimeSecs { get; set; } = 60;  // Time In seconds for the group to settle
         public List<short> PathfinderCoreClients { get; set; } = new List<short>();  // List of the pathfinder core real time sockets registred for the group
@@ -212,9 +212,11 @@ namespace LuaEngine
                     enabled = true;
                     Engine.Logger.Info("SyncGroup " + Name + " Enabled");
                     if ((settleTimer == null) || (settleTimer.Enabled == false)){
-                        settleTimer = new System.Timers.Timer(SettleTimeSecs*1000);
+                        settleTimer = new System.Timers.Timer(Math.Max(SettleTimeSecs*1000, 1));
                         settleTimer.Elapsed += (sender, e) =>
                         {
+                            // A timer dropped or replaced since has nothing to do.
+                            if (sender != settleTimer) return;
                             // here is where we do stuff....
                             if (enabled)
                                 Syncing = true;
@@ -258,14 +260,16 @@ namespace LuaEngine
                 {
                     settleTimer.Dispose();
                 }
-                settleTimer = new System.Timers.Timer(SettleTimeSecs * 1000);
+                settleTimer = new System.Timers.Timer(Math.Max(SettleTimeSecs * 1000, 1));
                 settleTimer.Elapsed += (sender, e) =>
                 {
+                    // A timer dropped or replaced since has nothing to do.
+                    if (sender != settleTimer) return;
                     // here is where we do stuff....
                     Syncing = true;
                     TimerExpired = true;
                     // The timer disposes itself and clears the field once it fires.
-                    settleTimer.Dispose();
+                    ((System.Timers.Timer)sender).Dispose();
                     settleTimer = null;
                 };
                 settleTimer.AutoReset = false;
