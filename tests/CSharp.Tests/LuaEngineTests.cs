@@ -156,6 +156,16 @@ public class LuaEngineTests : IDisposable
         var got = new List<string>();
         while (!got.Contains("k=kept") && packager.Got.TryTake(out var call, Wait)) got.Add(call);
         Assert.Equal(new[] { "now=1", "a=x,b=2", "t=late", "k=kept" }, got);
+
+        // A delayed table waits for the script that is using the Lua state.
+        Add("busy", None, @"
+            SetMetadataTableWithDelay(1, { t = 'timer' }, 10)
+            local t = os.clock() while os.clock() - t < 0.5 do end
+            SetMetadata(1, 'script', 'done')");
+        Assert.True(engine.RunScript("busy"));
+        got.Clear();
+        while (!got.Contains("t=timer") && packager.Got.TryTake(out var call, Wait)) got.Add(call);
+        Assert.Equal(new[] { "script=done", "t=timer" }, got);
     }
 
     [Fact]
@@ -277,6 +287,12 @@ public class LuaEngineTests : IDisposable
         engine.ProcessRuleLuaFunction("count", new byte[0], 7, null, ref display, ref callback);
         Assert.Equal("42", callback);
         Assert.Equal(new[] { "id7", "42" }, display);
+        engine.AddScript(new ScriptState { FunctionName = "empty", Script = "function empty() end function null() return nil end" });
+        callback = "{luaResult}";
+        foreach (var name in new[] { "empty", "null", "missing" })
+            engine.ProcessRuleLuaFunction(name, new byte[0], 7, null, ref display, ref callback);
+        Assert.Equal("{luaResult}", callback);
+        Assert.Equal(2, display.Count);
 
         engine.EngineEnabled = false;
         callback = "{luaResult}";
@@ -294,7 +310,7 @@ public class LuaEngineTests : IDisposable
 
         calls = 0;
         var watch = Stopwatch.StartNew();
-        executor.Retry(() => { calls++; throw new InvalidOperationException(); });
+        Assert.Throws<InvalidOperationException>(() => executor.Retry(() => { calls++; throw new InvalidOperationException(); }));
         Assert.Equal(3, calls);
         Assert.True(watch.ElapsedMilliseconds >= 100);
     }

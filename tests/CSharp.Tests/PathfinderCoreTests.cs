@@ -105,8 +105,13 @@ public class PathfinderCoreTests
             Assert.Equal(loggedIn, new[] { Next(status), Next(status), Next(status) });
             Assert.Equal(2, lines.Count(l => l.StartsWith("Login admin pw")));
 
+            // The link lost during the delay: nothing completes the login afterwards.
+            core.LogoutAll();
+            ch.SendGet("MemorySlots#1");
+            Assert.Equal(new[] { PathfinderLoginStatus.none, loggedIn[0], loggedIn[1] }, new[] { Next(status), Next(status), Next(status) });
             core.Dispose();
             Assert.Equal(PathfinderLoginStatus.none, Next(status));
+            Assert.False(status.TryTake(out _, 1500));
             ch.Dispose();
         }
     }
@@ -172,7 +177,9 @@ public class PathfinderCoreTests
         Assert.Equal(new[] { "Text=x", "Src=4" }, u.value);
         Assert.Equal("DM", u.setId);
 
-        parser.Feed("indi P#1 Address=10.0.0.5,Time=12:00:00.250\r\n");
+        // A line split across two reads is parsed once whole.
+        parser.Feed("indi P#1 Address=10.0.0.5,Ti");
+        parser.Feed("me=12:00:00.250\r\n");
         Assert.Equal(new[] { "Address=10.0.0.5", "Time=12:00:00.250" }, Next(updates).value);
     }
 
