@@ -114,8 +114,11 @@ namespace MivoTec
                     _adapterCts = null;
 
                     // Dispose timers you created ad hoc in ConnectedClient path
-                    dataTimers.ForEach(t => t.Dispose());
-                    dataTimers.Clear();
+                    lock (dataTimers)
+                    {
+                        dataTimers.ForEach(t => t.Dispose());
+                        dataTimers.Clear();
+                    }
 
                     // Dispose client
                     if (tcpClient != null)
@@ -784,7 +787,7 @@ namespace MivoTec
             myTimer.Start();
 
             Logger?.Info("[RedundancyEngine] - Connected Client " + client.IPAddress?.ToString() + " Port:" + client.Port);
-            dataTimers.Add(myTimer);
+            lock (dataTimers) dataTimers.Add(myTimer);
 
             myTimer.Elapsed += (object sender1, ElapsedEventArgs e1) =>
             {
@@ -799,6 +802,12 @@ namespace MivoTec
                         "#BINDPORT=" + _bindport + "#CONTROL_MODE=" + this.ControlMode + ">\n");
 
                 }
+                else
+                {
+                    // an accepted client does not come back: its timer ends with it
+                    myTimer.Dispose();
+                    lock (dataTimers) dataTimers.Remove(myTimer);
+                }
 
             };
         }
@@ -812,6 +821,15 @@ namespace MivoTec
         {
             try { _adapterCts?.Cancel(); } catch { }
             _adapterCts = null;
+
+            _enabled = false; // stops the adapter watcher; the network-change hook stays (on Mono, removing it keeps address changes from engines hooked later)
+            initialTimeout?.Dispose();
+            initialTimeout = null;
+            lock (dataTimers)
+            {
+                dataTimers.ForEach(t => t.Dispose());
+                dataTimers.Clear();
+            }
 
             try { tcpServer?.Disconnect(); } catch { }
             tcpClient?.Dispose();
