@@ -73,6 +73,8 @@ public class TCPConnection : IDisposable
         } catch (Exception ex) {
             if (SockError != null)
                 SockError(ex.Message.ToString(), this);
+            if (connectFailed != null)
+                connectFailed();
         }
     }
 
@@ -86,6 +88,8 @@ public class TCPConnection : IDisposable
                 }
             }
         } catch (Exception ex) {
+            if (SockError != null)
+                SockError(ex.Message.ToString(), this);
         }
     }
 
@@ -98,6 +102,8 @@ public class TCPConnection : IDisposable
                 }
             }
         } catch (Exception ex) {
+            if (SockError != null)
+                SockError(ex.Message.ToString(), this);
         }
     }
 
@@ -114,8 +120,9 @@ public class TCPConnection : IDisposable
             }
 
             // A zero-byte read means the remote side closed. The loop ends here without posting
-            // another read, and objClient stays set.
+            // another read, and the client is closed.
             if (bytesread < 1) {
+                Disconnect();
                 if (Disconnected != null)
                     Disconnected(this);
                 return;
@@ -128,12 +135,12 @@ public class TCPConnection : IDisposable
             lock (objClient.GetStream())
                 objClient.GetStream().BeginRead(arData, 0, 8096, Receive, null);
         } catch (Exception ex) {
-            // Disconnected is raised only if objClient is still set. Clearing it afterwards makes
-            // IsConnected false.
+            // Disconnected is raised only if objClient is still set. Closing and clearing it
+            // afterwards makes IsConnected false.
             if (objClient != null)
                 if (Disconnected != null)
                     Disconnected(this);
-            objClient = null;
+            Disconnect();
 
         }
     }
