@@ -443,12 +443,8 @@ Partial Public Class Http
     Public Function expireSessionfromUsername(ByVal id As String)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
-        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647).ToList
         ' Deletes every session of the username.
-        For Each item In items
-            col.Delete(item.Id)
-        Next
-        Return items.Count > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
@@ -456,12 +452,8 @@ Partial Public Class Http
         logger.Info("Expiring Sessions due to user upate - " & id)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
-        Dim items As IEnumerable(Of RPCookie) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647).ToList
         ' Deletes every session of this user and returns True. It returns False when there is none.
-        For Each item In items
-            col.Delete(item.Id)
-        Next
-        Return items.Count > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
     End Function
 
 
