@@ -22,7 +22,7 @@ public class TCPConnection : IDisposable
     public delegate void DataReceivedEventHandler(TCPConnection sender, string Data, long BytesReceived);
     public event DataReceivedEventHandler DataReceived;
 
-    public delegate void SockErrorEventHandler(string errormsg, TCPConnection strMessage);
+    public delegate void SockErrorEventHandler(string errormsg, TCPConnection sender);
     public event SockErrorEventHandler SockError;
 
 
