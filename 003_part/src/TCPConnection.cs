@@ -72,7 +72,7 @@ public class TCPConnection : IDisposable
             objClient.GetStream().BeginRead(arData, 0, 8096, Receive, null);
         } catch (Exception ex) {
             if (SockError != null)
-                SockError(ex.Message.ToString(), this);
+                SockError(ex.Message, this);
             if (connectFailed != null)
                 connectFailed();
         }
@@ -89,7 +89,7 @@ public class TCPConnection : IDisposable
             }
         } catch (Exception ex) {
             if (SockError != null)
-                SockError(ex.Message.ToString(), this);
+                SockError(ex.Message, this);
         }
     }
 
@@ -103,7 +103,7 @@ public class TCPConnection : IDisposable
             }
         } catch (Exception ex) {
             if (SockError != null)
-                SockError(ex.Message.ToString(), this);
+                SockError(ex.Message, this);
         }
     }
 
@@ -153,8 +153,7 @@ public class TCPConnection : IDisposable
         for (int i = offset; i <= offset + count - 1; i++) {
             // Each byte becomes one char with the same code point, so 0x41 gives "A" and 0xE9
             // gives "é". BytesReceived therefore equals the byte count.
-            String r = Char.ConvertFromUtf32(Bytes[i]);
-            objText.Append(r);
+            objText.Append(Char.ConvertFromUtf32(Bytes[i]));
         }
         if (DataReceived != null)
             DataReceived(this, objText.ToString(), objText.Length);
