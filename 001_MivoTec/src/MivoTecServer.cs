@@ -782,7 +782,7 @@ namespace MivoTec
 
             System.Timers.Timer myTimer = new System.Timers.Timer();
             var rnd = new System.Random();
-            myTimer.Interval =(double)rnd.Next(4000, 8000);
+            myTimer.Interval = rnd.Next(4000, 8000);
             myTimer.Enabled = true;
             myTimer.Start();
 
