@@ -867,7 +867,7 @@ namespace LuaEngine
             if (ret == "")
                 ret = root.Root.ToObject<JObject>().ToString();
 
-            return ret.ToString();
+            return ret;
         }
     }
 }

@@ -177,7 +177,7 @@ namespace LuaEngine
         }
         public void UpdateClientsAboutStatusChange(string statusType, string status)
         {
-            string responseString = "STATUS SYNCGROUP." + Name + " " + statusType + "=" + status.ToString().ToUpper();
+            string responseString = "STATUS SYNCGROUP." + Name + " " + statusType + "=" + status.ToUpper();
             foreach (TcpRxClientDataChannel connection in SubscribedConnections)
             {
                 if (connection.IsConnected)
