@@ -33,8 +33,8 @@ public class LoggingStatusChangedEventArgs : EventArgs
 {
     public bool NewLoggingStatus { get; }
 
-    public LoggingStatusChangedEventArgs(bool newLoginStatus)
+    public LoggingStatusChangedEventArgs(bool newLoggingStatus)
     {
-        NewLoggingStatus = newLoginStatus;
+        NewLoggingStatus = newLoggingStatus;
     }
 }
