@@ -15,9 +15,9 @@ public class ConnectedClientChangedEventArgs : EventArgs
 {
     public int ConnectedClient { get; private set; }
 
-    public ConnectedClientChangedEventArgs(int status)
+    public ConnectedClientChangedEventArgs(int connectedClient)
     {
-        ConnectedClient = status;
+        ConnectedClient = connectedClient;
     }
 
 }
