@@ -534,10 +534,10 @@ namespace LuaEngine
 			}
 
             // Each flag counts only when it matches the configured AllServicesLoaded mode.
-            var sg = line.Contains("AllServicesLoaded=True") && AllServicesLoaded == "AllServicesLoaded";
-            var ss = line.Contains("LoadComplete=True") && AllServicesLoaded == "LoadComplete";
-            var fs = line.Contains("SystemStartupState=Complete") && AllServicesLoaded == "SystemStartupState";
-            if ((sg || ss || fs) && LoginStatus == PathfinderLoginStatus.awaitingservicesloadedflag)
+            var servicesLoaded = line.Contains("AllServicesLoaded=True") && AllServicesLoaded == "AllServicesLoaded";
+            var loadComplete = line.Contains("LoadComplete=True") && AllServicesLoaded == "LoadComplete";
+            var startupComplete = line.Contains("SystemStartupState=Complete") && AllServicesLoaded == "SystemStartupState";
+            if ((servicesLoaded || loadComplete || startupComplete) && LoginStatus == PathfinderLoginStatus.awaitingservicesloadedflag)
             {
                 if (ServicesLoadedTimer != null)
                 {
