@@ -281,7 +281,7 @@ Public Class TLLInterface
         If (Not dir.EndsWith("\")) Then
             dir = dir + "\"
         End If
-        Return dir + Convert.ToString("JalteVex.dll")
+        Return dir + "JalteVex.dll"
     End Function
 
     ''' <summary>
@@ -511,7 +511,7 @@ Public Class TLLInterface
 
         End Try
 
-        Dim strRequest As String = Convert.ToString(Convert.ToString(Convert.ToString("qt=startup-tracking&hwid=" & HWID.g_strHWID() & "&productid=" & objChunk.ProductID & "&lstatus=") & strVersionDefinedUsage & "&version=") & AssemblyVersion & "&note=") & strUserDefinedUsage
+        Dim strRequest As String = "qt=startup-tracking&hwid=" & HWID.g_strHWID() & "&productid=" & objChunk.ProductID & "&lstatus=" & strVersionDefinedUsage & "&version=" & AssemblyVersion & "&note=" & strUserDefinedUsage
 
         WebRequestManager.MakeRequest(objChunk.APIURL, strRequest, "error|")
     End Sub
