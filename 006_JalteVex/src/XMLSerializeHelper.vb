@@ -26,8 +26,8 @@ Public Class XMLSerializeHelper
         Try
 
             Dim _xmlSerializer As XmlSerializer = New XmlSerializer(GetType(T))
-            Dim _stringReader As MemoryStream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(XMLStringToDeserialize))
-            Dim _deSerializedObject As T = _xmlSerializer.Deserialize(_stringReader)
+            Dim _memoryStream As MemoryStream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(XMLStringToDeserialize))
+            Dim _deSerializedObject As T = _xmlSerializer.Deserialize(_memoryStream)
 
             Return _deSerializedObject
         Catch ex As Exception
