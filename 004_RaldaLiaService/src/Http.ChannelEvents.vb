@@ -280,24 +280,24 @@ Partial Public Class Http
 
     End Sub
 
-    Private Sub syncDataReceiverStatusChanged(sender1 As Object, args As SyncStatusChangedEventArgs)
+    Private Sub syncDataReceiverStatusChanged(sender As Object, args As SyncStatusChangedEventArgs)
 
         Dim controlvalues As New JArray
         ' The sender object itself is serialized, not the event args.
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender))))
         BroadcastMessage(controlvalues.ToString)
 
     End Sub
 
-    Private Sub syncDataReceiverStatusChanged5(sender1 As Object, args As SyncStatusChangedEventArgs)
+    Private Sub syncDataReceiverSyncingStatusChanged(sender As Object, args As SyncStatusChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender))))
         BroadcastMessage(controlvalues.ToString)
     End Sub
 
-    Private Sub syncDataReceiverStatusChanged6(sender1 As Object, args As SyncStatusChangedEventArgs)
+    Private Sub syncDataReceiverEnabledStatusChanged(sender As Object, args As SyncStatusChangedEventArgs)
         Dim controlvalues As New JArray
-        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender1))))
+        controlvalues.Add(New JObject(New JProperty("pfCoreSyncGroups", GetJSONObjectParseErrors(sender))))
         BroadcastMessage(controlvalues.ToString)
     End Sub
 
@@ -325,11 +325,11 @@ Partial Public Class Http
         SendDataReceiverSummary()
     End Sub
 
-    Private Sub RaldaLia_DataReceived_tcpServer51(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
+    Private Sub RaldaLia_DataReceived_tcpServer(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
         Me.RaldaLia.ProcessAPIReceive(x.Data, x.Length, _sender.id)
     End Sub
 
-    Private Sub RaldaLia_DataReceived_pathfinderSync8(sender_ As Object, x As LuaEngine.DataReceivedEventArgs)
+    Private Sub RaldaLia_DataReceived_pathfinderCore(sender_ As Object, x As LuaEngine.DataReceivedEventArgs)
         Me.RaldaLia.ProcessAPIReceive(x.Data, x.Length, sender_.id)
     End Sub
     Private Sub RaldaLia_DataReceived_pathfindertcpclient(sender_ As Object, x As EnabledStatusChangedEventArgs)
@@ -376,7 +376,7 @@ Partial Public Class Http
         Me.RaldaLia.ProcessAPIReceive(x.Data, x.Length, _sender.id)
     End Sub
 
-    Private Sub RaldaLia_DataReceived_pathfindertcpclient3(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
+    Private Sub RaldaLia_DataReceived_tcpclient(_sender As Object, x As LuaEngine.DataReceivedEventArgs)
         Me.RaldaLia.ProcessAPIReceive(x.Data, x.Length, _sender.id)
     End Sub
 End Class

@@ -40,8 +40,8 @@ Partial Public Class Http
         If TypeOf source Is PathfinderSyncGroup Then
             Dim group = DirectCast(source, PathfinderSyncGroup)
             AddHandler group.SyncStatusChanged, AddressOf syncDataReceiverStatusChanged
-            AddHandler group.SyncingStatusChanged, AddressOf syncDataReceiverStatusChanged5
-            AddHandler group.EnabledStatusChanged, AddressOf syncDataReceiverStatusChanged6
+            AddHandler group.SyncingStatusChanged, AddressOf syncDataReceiverSyncingStatusChanged
+            AddHandler group.EnabledStatusChanged, AddressOf syncDataReceiverEnabledStatusChanged
         End If
         If TypeOf source Is TcpRxClientDataChannel Then
             AddHandler DirectCast(source, TcpRxClientDataChannel).ConnectionStatusChanged, AddressOf tcpDataReceiverStatusChanged
@@ -53,13 +53,13 @@ Partial Public Class Http
             Dim pf = DirectCast(source, PathfinderCoreDataChannel)
             AddHandler pf.OnEnabledStatusChanged, AddressOf RaldaLia_DataReceived_pathfindertcpclient
             AddHandler pf.UpdateSyncGroups, AddressOf Pathfinder_SyncGroup_UpdateSyncGroup
-            AddHandler pf.DataReceived, AddressOf RaldaLia_DataReceived_pathfinderSync8
+            AddHandler pf.DataReceived, AddressOf RaldaLia_DataReceived_pathfinderCore
             AddHandler pf.SendToWebSockets, AddressOf Pathfinder_SendToWebSockets
         ElseIf TypeOf source Is TcpRxClientDataChannel Then
-            AddHandler DirectCast(source, TcpRxClientDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_pathfindertcpclient3
+            AddHandler DirectCast(source, TcpRxClientDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_tcpclient
         ElseIf TypeOf source Is TcpRxServerDataChannel Then
             AddHandler DirectCast(source, TcpRxServerDataChannel).ConnectedClientChanged, AddressOf tcpserverStatusChanged
-            AddHandler DirectCast(source, TcpRxServerDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_tcpServer51
+            AddHandler DirectCast(source, TcpRxServerDataChannel).DataReceived, AddressOf RaldaLia_DataReceived_tcpServer
         ElseIf TypeOf source Is UdpRxDataChannel Then
             AddHandler DirectCast(source, UdpRxDataChannel).DataReceived, AddressOf ONMONITORDATARECEIVED
         ElseIf TypeOf source Is FileWatcherDataChannel Then
