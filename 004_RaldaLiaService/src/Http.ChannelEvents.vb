@@ -147,7 +147,7 @@ Partial Public Class Http
                              err.ErrorContext.Handled = True
                              Return Nothing
                          End Function
-            }).ToString
+            })
 
         End If
         Return Nothing

@@ -176,7 +176,7 @@ Partial Public Class Http
                 Return ""
             Catch ex As Exception
                 ' Failed to authenticate. Most likely it is caused by unknown user id or bad password.
-                Return ex.Message.ToString()
+                Return ex.Message
             End Try
         End Using
 
@@ -222,8 +222,8 @@ Partial Public Class Http
             End If
         Catch ex As Exception
             ' Failed to authenticate. Most likely it is caused by unknown user id or bad password.
-            logger.Error("Ad Authentication Fail - " & ex.Message.ToString())
-            agr.Error = ex.Message.ToString()
+            logger.Error("Ad Authentication Fail - " & ex.Message)
+            agr.Error = ex.Message
         End Try
         Return agr
     End Function
@@ -327,7 +327,7 @@ Partial Public Class Http
         MainArray.Add(New JObject(New JProperty("wavein", wavein)))
         MainArray.Add(New JObject(New JProperty("waveout", waveout)))
         MainArray.Add(New JObject(New JProperty("webSocketPort", websocketport)))
-        MainArray.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense).ToString())))
+        MainArray.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense))))
 
         Return MainArray.ToString
     End Function

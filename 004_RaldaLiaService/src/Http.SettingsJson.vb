@@ -120,14 +120,14 @@ Partial Public Class Http
             json.Add(New JObject(New JProperty("engineonstartdelay", RaldaLia.startLuaScriptDelay)))
             json.Add(New JObject(New JProperty("luaScripts", JsonConvert.SerializeObject(RaldaLia.luaEngine.GetScripts))))
             json.Add(New JObject(New JProperty("luaDataReceivers", GetJSONObjectParseErrors(RaldaLia.luaEngine.GetReceivers))))
-            json.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense).ToString)))
+            json.Add(New JObject(New JProperty("licence", JsonConvert.SerializeObject(EPLicence.tlli.MyLicense))))
             json.Add(New JObject(New JProperty("graceperiod", "{""isExpired"":""" & EPLicence.isGracePeriodExpired & """,""daysremaining"":""" & EPLicence.GetRemainingPeriod & """,""isEnabled"":""" & EPLicence.isGracePeriodEnabled & """}")))
 
             json.Add(New JObject(New JProperty("currentWorkflowCount", RaldaLia.GlobalRulesCounter)))
             json.Add(New JObject(New JProperty("allowedWorkflowCount", EPLicence.RuleCount)))
 
-            json.Add(New JObject(New JProperty("ControlTypes", JsonConvert.SerializeObject(System.Enum.GetNames(GetType(AxiaControl.ControlType))).ToString)))
-            json.Add(New JObject(New JProperty("StatusTypes", JsonConvert.SerializeObject(System.Enum.GetNames(GetType(AxiaStatus.Status))).ToString)))
+            json.Add(New JObject(New JProperty("ControlTypes", JsonConvert.SerializeObject(System.Enum.GetNames(GetType(AxiaControl.ControlType))))))
+            json.Add(New JObject(New JProperty("StatusTypes", JsonConvert.SerializeObject(System.Enum.GetNames(GetType(AxiaStatus.Status))))))
 
             json.Add(New JObject(New JProperty("WebsocketPort", "{""port"":""" & port & """,""useSSL"":""" & useSsl & """}")))
             json.Add(New JObject(New JProperty("syslog", "{""port"":""" & RaldaLia.syslogPort & """,""syslogEnabled"":""" & RaldaLia.syslogEnabled & """,""server"":""" & RaldaLia.syslogServer & """}")))
