@@ -472,7 +472,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
                 Case "PRIORITY"
                     Dim pfClient = dmorph.luaEngine.GetDataChannels().Find(Function(x) x.Id = id)
                     If pfClient IsNot Nothing Then
-                        settingOutput(idx) = "PRIORITY=" & CInt(TryCast(pfClient, PathfinderCoreDataChannel).PriorityLevel)
+                        settingOutput(idx) = "PRIORITY=" & TryCast(pfClient, PathfinderCoreDataChannel).PriorityLevel
                         settingsFound = True
                     End If
                 Case "LOGINSTATUS"

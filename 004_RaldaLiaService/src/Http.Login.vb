@@ -259,7 +259,7 @@ Partial Public Class Http
             If dbc IsNot Nothing And dbc.Count > 0 Then 'we have a valid cookie
                 Dim col2 = db.GetCollection(Of csuser)("users")
                 col2.EnsureIndex(Function(x) x.Username)
-                Dim username As String = CType(dbc.ElementAtOrDefault(0), RPCookie).Username
+                Dim username As String = dbc.ElementAtOrDefault(0).Username
                 Dim dbuser2 = col2.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue) 'use the index, users has to be property on csproject definition for it to work
                 If dbuser2 IsNot Nothing And dbuser2.Count > 0 Then
                     dbuser = dbuser2(0)

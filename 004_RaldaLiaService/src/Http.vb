@@ -435,7 +435,7 @@ Partial Public Class Http
         col.EnsureIndex(Function(x) x.Username)
         ' Returns the first user whose Username matches exactly. The limit of Int32.MaxValue
         ' places no cap on the search.
-        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
+        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(id), 0, 2147483647)
         If items IsNot Nothing And items.Count > 0 Then Return items(0)
         Return Nothing
     End Function
@@ -444,7 +444,7 @@ Partial Public Class Http
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of the username.
-        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(id)) > 0
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
@@ -453,7 +453,7 @@ Partial Public Class Http
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of this user and returns True. It returns False when there is none.
-        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(id)) > 0
     End Function
 
 
