@@ -435,7 +435,7 @@ Partial Public Class Http
         col.EnsureIndex(Function(x) x.Username)
         ' Returns the first user whose Username matches exactly. The limit of Int32.MaxValue
         ' places no cap on the search.
-        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(id), 0, 2147483647)
+        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(id), 0, Integer.MaxValue)
         If items IsNot Nothing And items.Count > 0 Then Return items(0)
         Return Nothing
     End Function
