@@ -250,7 +250,6 @@ Partial Public Class Http
     End Function
 
     Public Shared Function getUserFromSessionID(db As LiteDB.LiteDatabase, user As ExtendedCookie) As csuser
-        Dim dbuser As csuser
         If Not user.cookie("JSESSIONID") Is Nothing Then
             Dim col = db.GetCollection(Of RPCookie)("cookies")
             col.EnsureIndex(Function(x) x.SessionID)
@@ -262,13 +261,11 @@ Partial Public Class Http
                 Dim username As String = dbc.ElementAtOrDefault(0).Username
                 Dim dbuser2 = col2.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue) 'use the index, users has to be property on csproject definition for it to work
                 If dbuser2 IsNot Nothing And dbuser2.Count > 0 Then
-                    dbuser = dbuser2(0)
-                    Return dbuser
+                    Return dbuser2(0)
                 End If
             End If
         End If
-        dbuser = Nothing
-        Return dbuser
+        Return Nothing
     End Function
 
     Public Shared Sub RestartService(ByVal serviceName As String, ByVal timeoutMilliseconds As Integer)
@@ -300,7 +297,6 @@ Partial Public Class Http
         Dim wavein As New Newtonsoft.Json.Linq.JArray
         Dim waveout As New Newtonsoft.Json.Linq.JArray
         Dim emailGroups As New Newtonsoft.Json.Linq.JArray
-        Dim emailSettings As Newtonsoft.Json.Linq.JArray
         Dim EmailSet As New Newtonsoft.Json.Linq.JArray
         EmailSet.Add(
                     New JObject(
@@ -313,7 +309,6 @@ Partial Public Class Http
                         New JProperty("password", System.Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(EmailServerSettings.Server.pass)))
                     )
                 )
-        emailSettings = EmailSet
         For i = 0 To EmailServerSettings.emailGroups.Count - 1
             emailGroups.Add(
                     New JObject(
@@ -323,7 +318,7 @@ Partial Public Class Http
                 )
         Next
         MainArray.Add(New JObject(New JProperty("emailGroups", emailGroups)))
-        MainArray.Add(New JObject(New JProperty("emailSettings", emailSettings)))
+        MainArray.Add(New JObject(New JProperty("emailSettings", EmailSet)))
         MainArray.Add(New JObject(New JProperty("wavein", wavein)))
         MainArray.Add(New JObject(New JProperty("waveout", waveout)))
         MainArray.Add(New JObject(New JProperty("webSocketPort", websocketport)))

@@ -60,8 +60,6 @@ Partial Public Class Http
                                New JProperty("password", Convert.ToBase64String(System.Text.ASCIIEncoding.ASCII.GetBytes((EmailServerSettings.Server.pass)))))
                                )
 
-            Dim serverarray = emailServerArray
-
             For emailgroup = 0 To EmailServerSettings.emailGroups.Count - 1
                 emailGroups.Add(New JObject(
                                    New JProperty("ID", EmailServerSettings.emailGroups(emailgroup)._guid),
@@ -89,16 +87,12 @@ Partial Public Class Http
             Dim ipAddresses As New List(Of Object)
             For Each adapter In allAdapters
                 If adapter.OperationalStatus = OperationalStatus.Up Then
-                    Dim ip As NetworkInterface = CType(adapter, NetworkInterface)
-                    Dim adapterProperties As IPInterfaceProperties = ip.GetIPProperties()
+                    Dim adapterProperties As IPInterfaceProperties = adapter.GetIPProperties()
                     Dim ips As UnicastIPAddressInformationCollection = adapterProperties.UnicastAddresses
                     Dim ipaddress = ips.FirstOrDefault(Function(a) a.Address.AddressFamily = AddressFamily.InterNetwork)?.Address
 
-                    Dim ID As String = adapter.Id
-                    Dim ntwkInt As String = adapter.Name
                     If ipaddress IsNot Nothing Then
-                        Dim ni_ = New With {.Name = ntwkInt, .IPAddress = ipaddress.ToString(), .UniqueIdentifier = ID}
-                        ipAddresses.Add(ni_)
+                        ipAddresses.Add(New With {.Name = adapter.Name, .IPAddress = ipaddress.ToString(), .UniqueIdentifier = adapter.Id})
 
                     End If
                 End If
@@ -111,7 +105,7 @@ Partial Public Class Http
             json.Add(New JObject(New JProperty("clientKeys", GetClientKeys(ccextend))))
 
             json.Add(New JObject(New JProperty("WSblades", WSblades)))
-            json.Add(New JObject(New JProperty("emailSettings", serverarray)))
+            json.Add(New JObject(New JProperty("emailSettings", emailServerArray)))
             json.Add(New JObject(New JProperty("rules", JsonConvert.SerializeObject(RaldaLia.workFlows))))
             json.Add(New JObject(New JProperty("rulesEngine", GetJSONObjectParseErrors(RaldaLia.rulesEngine.GetWorkflows))))
             json.Add(New JObject(New JProperty("redundancy", GetJSONObjectParseErrors(RaldaLia.redundantServer))))

@@ -430,12 +430,11 @@ Partial Public Class Http
     End Function
 
     Public Function getUserFromCookie(ByVal user As String) As csuser
-        Dim id As String = user
         Dim col As ILiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
         col.EnsureIndex(Function(x) x.Username)
         ' Returns the first user whose Username matches exactly. The limit of Int32.MaxValue
         ' places no cap on the search.
-        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(id), 0, Integer.MaxValue)
+        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
         If items IsNot Nothing And items.Count > 0 Then Return items(0)
         Return Nothing
     End Function
@@ -448,12 +447,11 @@ Partial Public Class Http
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
-        Dim id As String = user
-        logger.Info("Expiring Sessions due to user upate - " & id)
+        logger.Info("Expiring Sessions due to user upate - " & user)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of this user and returns True. It returns False when there is none.
-        Return col.DeleteMany(Function(x) x.Username.Equals(id)) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(user)) > 0
     End Function
 
 
