@@ -104,7 +104,7 @@ Public Class ControlProtocol
         End If
 
         SyncLock clients
-            clients.ForEach(Sub(clients) If clients.IsConnected() Then clients.Send(msg))
+            clients.ForEach(Sub(client) If client.IsConnected() Then client.Send(msg))
         End SyncLock
     End Sub
     Private Sub AcceptTcpClient(ByVal ar As IAsyncResult)
