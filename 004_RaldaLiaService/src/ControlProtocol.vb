@@ -453,7 +453,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
         End If
         Dim id = getMessage.Substring(0, spaceIndex)
         Dim namevaluepairs = getMessage.Substring(spaceIndex + 1).Split(",")
-        Dim settingOutput(System.Linq.Enumerable.Count(namevaluepairs)) As String
+        Dim settingOutput(namevaluepairs.Count) As String
         Dim idx = 0
         For Each name As String In namevaluepairs
             Select Case name.ToUpper().Trim()
@@ -491,9 +491,9 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
             idx += 1
         Next
         Dim sendBackString As String = ""
-        If System.Linq.Enumerable.Count(namevaluepairs) > 0 Then
+        If namevaluepairs.Count > 0 Then
 
-            For idx = 0 To System.Linq.Enumerable.Count(namevaluepairs) - 1
+            For idx = 0 To namevaluepairs.Count - 1
                 If settingOutput(idx) = "" Then
                     Continue For
                 End If
@@ -764,9 +764,9 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
 
         Next
         Dim sendBackString As String = ""
-        If System.Linq.Enumerable.Count(messageArray) > 0 Then
+        If messageArray.Count > 0 Then
 
-            For i = 0 To System.Linq.Enumerable.Count(messageArray) - 1
+            For i = 0 To messageArray.Count - 1
                 If messages(i) = "" Then
                     Continue For
                 End If
