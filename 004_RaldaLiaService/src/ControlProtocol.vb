@@ -138,7 +138,7 @@ Public Class ControlProtocol
         Dim socket As TcpRxClientDataChannel = sender
         Engine.Logger?.Info($"{ToString()} Exception from client {socket.RemoteEndpoint.ToString()}", e)
     End Sub
-    Private Sub RxClient_ConnectionEnded(ByVal sender As Object, ByVal __ As EventArgs)
+    Private Sub RxClient_ConnectionEnded(ByVal sender As Object, ByVal e As EventArgs)
         Dim socket As TcpRxClientDataChannel = sender
         Engine.Logger?.Info($"{ToString()} Connection ended {socket.RemoteEndpoint.ToString()}")
         SyncLock clients
