@@ -40,13 +40,13 @@ Public Class CustomContractResolverRemoveProperties
   End Sub
 
   Protected Overrides Function CreateProperty(ByVal member As System.Reflection.MemberInfo, ByVal memberSerialization As Newtonsoft.Json.MemberSerialization) As Newtonsoft.Json.Serialization.JsonProperty
-    Dim property__1 = MyBase.CreateProperty(member, memberSerialization)
+    Dim jsonProperty = MyBase.CreateProperty(member, memberSerialization)
 
     If member.Name = Me.prop Then
-      property__1.ShouldSerialize = Function(instance) False
+      jsonProperty.ShouldSerialize = Function(instance) False
     End If
 
-    Return property__1
+    Return jsonProperty
   End Function
 
 End Class
