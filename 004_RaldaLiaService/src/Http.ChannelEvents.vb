@@ -155,15 +155,15 @@ Partial Public Class Http
     Private Function buildJsonArray_Logs() As String
 
         Dim controlvalues As New JArray
-        Dim str As List(Of String) = Helpers.GetLogs()
+        Dim lines As List(Of String) = Helpers.GetLogs()
 
 
 
         Dim ja As New JArray
-        For i As Integer = 0 To str.Count - 1
+        For i As Integer = 0 To lines.Count - 1
             ' Each log line becomes its own object keyed by its index, e.g.
             ' [{"Logs":[{"0":"first"},{"1":"second"}]}].
-            ja.Add(New JObject(New JProperty(CStr(i), str.Item(i))))
+            ja.Add(New JObject(New JProperty(CStr(i), lines.Item(i))))
         Next
 
 
