@@ -11,8 +11,8 @@ Public Class pfcoresocket
     Public SubScriptionID As Integer
     Public DataReceiver As PathfinderCoreDataChannel
     Dim RaldaLia As RaldaLia = Nothing
-    Public Sub New(ByRef data As RaldaLia)
-        RaldaLia = data
+    Public Sub New(ByRef service As RaldaLia)
+        RaldaLia = service
     End Sub
     Protected Overrides Sub OnOpen()
 
