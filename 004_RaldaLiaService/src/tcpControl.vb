@@ -98,10 +98,10 @@ Public Class tcpControl
                     Dim messageReceivedArr = Split(pending & System.Text.Encoding.UTF8.GetString(data, 0, bytesRead), vbCrLf)
                     ' A command split over two reads waits for its CRLF.
                     pending = messageReceivedArr.Last
-                    For Each messageReceived1 In messageReceivedArr.Take(messageReceivedArr.Length - 1)
+                    For Each message In messageReceivedArr.Take(messageReceivedArr.Length - 1)
 
-                        messageReceived1 = messageReceived1.Replace(vbCr, "").Replace(vbLf, "")
-                        If messageReceived1 <> "" Then
+                        message = message.Replace(vbCr, "").Replace(vbLf, "")
+                        If message <> "" Then
                             is_crlf = True
                         End If
 
@@ -110,7 +110,7 @@ Public Class tcpControl
                             add = System.Net.IPAddress.Parse(CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address.ToString())
 
                             '--- process the message
-                            ProcessMessage(messageReceived1, _clientIP, add.ToString)
+                            ProcessMessage(message, _clientIP, add.ToString)
                         Catch ex As Exception
 
                         End Try
@@ -158,11 +158,11 @@ Public Class tcpControl
     Public Sub purgeConnected4010Client()
         SyncLock AllConnectedClientList
             For i As Integer = 0 To AllConnectedClientList.Count - 1
-                Dim _client As tcpControl = AllConnectedClientList(i)
+                Dim control As tcpControl = AllConnectedClientList(i)
                 Try
-                    _client._client.Close()
-                    AllConnectedClients.Remove(_client._clientIP)
-                    whoDisconnected = _client._clientIP
+                    control._client.Close()
+                    AllConnectedClients.Remove(control._clientIP)
+                    whoDisconnected = control._clientIP
                     RaiseEvent whodiscon(whoDisconnected)
                 Catch ex As Exception
 
@@ -176,13 +176,13 @@ Public Class tcpControl
     Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
         SyncLock AllConnectedClientList
             For i As Integer = 0 To AllConnectedClientList.Count - 1
-                Dim _client As tcpControl = AllConnectedClientList(i)
+                Dim control As tcpControl = AllConnectedClientList(i)
 
-                If _client.whoConnected = ip & ":" & port Then
-                    _client._client.Close()
+                If control.whoConnected = ip & ":" & port Then
+                    control._client.Close()
                     AllConnectedClients.Remove(ip & ":" & port)
                     AllConnectedClientList.RemoveAt(i)
-                    whoDisconnected = _client.whoConnected
+                    whoDisconnected = control.whoConnected
                     RaiseEvent whodiscon(whoDisconnected)
                     Exit For
                 End If
@@ -196,13 +196,13 @@ Public Class tcpControl
         SyncLock AllConnectedClientList
             For i As Integer = 0 To AllConnectedClientList.Count - 1
                 Try
-                    Dim _client As tcpControl = AllConnectedClientList(i)
+                    Dim control As tcpControl = AllConnectedClientList(i)
                     Dim _tcpClient As TcpClient
-                    If Not subclass = "" And Not _client.GetType.GetProperty(subclass) Is Nothing Then
+                    If Not subclass = "" And Not control.GetType.GetProperty(subclass) Is Nothing Then
 
 
-                        If _client.GetType.GetProperty(subclass).GetValue(_client) Then
-                            _tcpClient = _client._client
+                        If control.GetType.GetProperty(subclass).GetValue(control) Then
+                            _tcpClient = control._client
                             Dim ar As Object = Nothing
                             Dim tmp = msg.Replace("SUB ENCODER_", "")
                             tmp = Left(tmp, 1)
@@ -211,7 +211,7 @@ Public Class tcpControl
                                 Dim networkStream As NetworkStream = _tcpClient.GetStream()
                                 Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(msg)
 
-                                _client.log.Info("[TCP CONTROL TX] - " & _client._client.Client.RemoteEndPoint.ToString & " - " & Encoding.UTF8.GetString(sendBytes, 0, sendBytes.Length))
+                                control.log.Info("[TCP CONTROL TX] - " & control._client.Client.RemoteEndPoint.ToString & " - " & Encoding.UTF8.GetString(sendBytes, 0, sendBytes.Length))
 
                                 networkStream.Write(sendBytes, 0, sendBytes.Length)
                                 networkStream.Flush()
@@ -220,7 +220,7 @@ Public Class tcpControl
                         End If
 
                     Else
-                        _tcpClient = _client._client
+                        _tcpClient = control._client
                         If _tcpClient.Connected Then
 
                             Dim networkStream As NetworkStream = _tcpClient.GetStream()
@@ -459,12 +459,12 @@ Public Class tcpControl
                     TryCast(chan, LuaEngine.PathfinderCoreDataChannel).Enabled = fldV
                     success = True
                 Case "LOGGING"
-                    Dim chan1 = dmorph.luaEngine.GetDataChannels().Find(Function(x) x.Id = vw)
-                    If chan1 Is Nothing Then
+                    Dim chan = dmorph.luaEngine.GetDataChannels().Find(Function(x) x.Id = vw)
+                    If chan Is Nothing Then
                         Continue For
 
                     End If
-                    TryCast(chan1, LuaEngine.PathfinderCoreDataChannel).Logging = fldV
+                    TryCast(chan, LuaEngine.PathfinderCoreDataChannel).Logging = fldV
                     success = True
             End Select
 
