@@ -293,8 +293,8 @@ Partial Public Class Http
     End Sub
 
     Public Sub Writeline(ByVal sw As IO.Stream, ByVal str As String)
-        Dim [byte] As Byte() = System.Text.Encoding.UTF8.GetBytes(str & vbLf)
-        sw.Write([byte], 0, [byte].Length)
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(str & vbLf)
+        sw.Write(bytes, 0, bytes.Length)
     End Sub
 
     Public Sub WriteIcy(ByVal guid As String, ByVal web As HttpListenerResponse)
