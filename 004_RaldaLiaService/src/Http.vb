@@ -439,11 +439,11 @@ Partial Public Class Http
         Return Nothing
     End Function
 
-    Public Function expireSessionfromUsername(ByVal id As String)
+    Public Function expireSessionfromUsername(ByVal username As String)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of the username.
-        Return col.DeleteMany(Function(x) x.Username.Equals(id)) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(username)) > 0
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
