@@ -104,7 +104,7 @@ Public Class ControlProtocol
         End If
 
         SyncLock clients
-            clients.ForEach(Sub(clients) If clients.IsConnected() Then clients.Send(msg))
+            clients.ForEach(Sub(client) If client.IsConnected() Then client.Send(msg))
         End SyncLock
     End Sub
     Private Sub AcceptTcpClient(ByVal ar As IAsyncResult)
@@ -138,7 +138,7 @@ Public Class ControlProtocol
         Dim socket As TcpRxClientDataChannel = sender
         Engine.Logger?.Info($"{ToString()} Exception from client {socket.RemoteEndpoint.ToString()}", e)
     End Sub
-    Private Sub RxClient_ConnectionEnded(ByVal sender As Object, ByVal __ As EventArgs)
+    Private Sub RxClient_ConnectionEnded(ByVal sender As Object, ByVal e As EventArgs)
         Dim socket As TcpRxClientDataChannel = sender
         Engine.Logger?.Info($"{ToString()} Connection ended {socket.RemoteEndpoint.ToString()}")
         SyncLock clients
@@ -453,7 +453,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
         End If
         Dim id = getMessage.Substring(0, spaceIndex)
         Dim namevaluepairs = getMessage.Substring(spaceIndex + 1).Split(",")
-        Dim settingOutput(System.Linq.Enumerable.Count(namevaluepairs)) As String
+        Dim settingOutput(namevaluepairs.Count) As String
         Dim idx = 0
         For Each name As String In namevaluepairs
             Select Case name.ToUpper().Trim()
@@ -472,7 +472,7 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
                 Case "PRIORITY"
                     Dim pfClient = dmorph.luaEngine.GetDataChannels().Find(Function(x) x.Id = id)
                     If pfClient IsNot Nothing Then
-                        settingOutput(idx) = "PRIORITY=" & CInt(TryCast(pfClient, PathfinderCoreDataChannel).PriorityLevel)
+                        settingOutput(idx) = "PRIORITY=" & TryCast(pfClient, PathfinderCoreDataChannel).PriorityLevel
                         settingsFound = True
                     End If
                 Case "LOGINSTATUS"
@@ -491,9 +491,9 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
             idx += 1
         Next
         Dim sendBackString As String = ""
-        If System.Linq.Enumerable.Count(namevaluepairs) > 0 Then
+        If namevaluepairs.Count > 0 Then
 
-            For idx = 0 To System.Linq.Enumerable.Count(namevaluepairs) - 1
+            For idx = 0 To namevaluepairs.Count - 1
                 If settingOutput(idx) = "" Then
                     Continue For
                 End If
@@ -764,9 +764,9 @@ New Newtonsoft.Json.Linq.JProperty("refreshsettings", "{""status"":""refreshsett
 
         Next
         Dim sendBackString As String = ""
-        If System.Linq.Enumerable.Count(messageArray) > 0 Then
+        If messageArray.Count > 0 Then
 
-            For i = 0 To System.Linq.Enumerable.Count(messageArray) - 1
+            For i = 0 To messageArray.Count - 1
                 If messages(i) = "" Then
                     Continue For
                 End If

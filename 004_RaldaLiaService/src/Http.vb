@@ -293,8 +293,8 @@ Partial Public Class Http
     End Sub
 
     Public Sub Writeline(ByVal sw As IO.Stream, ByVal str As String)
-        Dim [byte] As Byte() = System.Text.Encoding.UTF8.GetBytes(str & vbLf)
-        sw.Write([byte], 0, [byte].Length)
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(str & vbLf)
+        sw.Write(bytes, 0, bytes.Length)
     End Sub
 
     Public Sub WriteIcy(ByVal guid As String, ByVal web As HttpListenerResponse)
@@ -430,30 +430,28 @@ Partial Public Class Http
     End Function
 
     Public Function getUserFromCookie(ByVal user As String) As csuser
-        Dim id As String = user
         Dim col As ILiteCollection(Of csuser) = db.GetCollection(Of csuser)("users")
         col.EnsureIndex(Function(x) x.Username)
         ' Returns the first user whose Username matches exactly. The limit of Int32.MaxValue
         ' places no cap on the search.
-        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(CStr(id)), 0, 2147483647)
+        Dim items As IEnumerable(Of csuser) = col.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
         If items IsNot Nothing And items.Count > 0 Then Return items(0)
         Return Nothing
     End Function
 
-    Public Function expireSessionfromUsername(ByVal id As String)
+    Public Function expireSessionfromUsername(ByVal username As String)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of the username.
-        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(username)) > 0
     End Function
 
     Public Function expireSessionfromUser(ByVal user As String)
-        Dim id As String = user
-        logger.Info("Expiring Sessions due to user upate - " & id)
+        logger.Info("Expiring Sessions due to user upate - " & user)
         Dim col As ILiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
         col.EnsureIndex(Function(x) x.Username)
         ' Deletes every session of this user and returns True. It returns False when there is none.
-        Return col.DeleteMany(Function(x) x.Username.Equals(CStr(id))) > 0
+        Return col.DeleteMany(Function(x) x.Username.Equals(user)) > 0
     End Function
 
 
